@@ -1,0 +1,173 @@
+Imports System
+Imports System.Windows
+Imports System.Windows.Forms
+
+Namespace UI
+    <System.Runtime.InteropServices.ComVisible(False)> _
+    Partial Friend NotInheritable Class ConnectServerDialog : Inherits DialogBase
+
+        ' Andere
+        Private WithEvents AD As New Network.AutoDiscovery(3775)
+
+        ''' <summary>
+        ''' Builds the layout, then starts a network search whose replies fill the list below.
+        ''' </summary>
+        Friend Sub New()
+
+            Image = Helper.GetImage("Connect_with_Server_128.png")
+            Text = App.L("ConnectServerDialog.Title")
+            Help = String.Format(App.L("ConnectServerDialog.Message"), "ENV Tool")
+            OkText = App.L("ConnectServerDialog.Connect")
+            OkOnly = True
+
+            'GroupBox-Controls zuweisen
+            grpAD.Controls.Add(lvAD)
+
+            'Form-Controls zuweisen
+            Controls.AddRange(New Control() { _
+                lblHostOrIP, _
+                txtHostOrIP, _
+                lblPortText, _
+                nudPort, _
+                grpAD})
+
+            'Form-Controls verteilen
+            lblHostOrIP.AutoSize = True
+            lblHostOrIP.Location = New Point(Helper.OPadX, Helper.OPadY + 2)
+            lblHostOrIP.Text = App.L("ConnectServerDialog.HostOrIP")
+
+            txtHostOrIP.Bounds = New Rectangle( _
+                CInt(140 * Helper.MulX), Helper.OPadY, _
+                CInt(210 * Helper.MulX), CInt(21 * Helper.MulY))
+
+            lblPortText.AutoSize = True
+            lblPortText.Location = New Point(Helper.OPadX, txtHostOrIP.Bottom + Helper.IPadY + 2)
+            lblPortText.Text = App.L("ConnectServerDialog.Port")
+
+            nudPort.Bounds = New Rectangle( _
+                txtHostOrIP.Left, _
+                txtHostOrIP.Bottom + Helper.IPadY, _
+                txtHostOrIP.Width, _
+                txtHostOrIP.Height)
+            ' Allowed ports are 1 to 65535; port 0 cannot be entered.
+            nudPort.Maximum = UInt16.MaxValue
+            nudPort.Minimum = 1
+            nudPort.Value = 3775
+
+            grpAD.Bounds = New Rectangle(Helper.OPadX, nudPort.Bottom + Helper.IPadY, txtHostOrIP.Right - Helper.OPadX, 100)
+            grpAD.Text = String.Format(App.L("ConnectServerDialog.AutoDiscovery"), "ENV Tool")
+
+            lvAD.View = View.List
+            lvAD.Bounds = Rectangle.FromLTRB(Helper.IPadX, _
+                                             CInt(20 * Helper.MulY), _
+                                             grpAD.ClientRectangle.Width - Helper.IPadX, _
+                                             grpAD.ClientRectangle.Height - Helper.IPadY)
+            lvAD.MultiSelect = False
+
+            ApplyLayout()
+            ' The search starts only after the list is laid out, so replies have somewhere to go.
+            ' The request payload is empty.
+            AD.PerformSearch(New Byte() {})
+
+        End Sub
+
+        Private Sub nudPort_GotFocus(ByVal sender As Object, ByVal e As EventArgs) Handles nudPort.GotFocus
+
+            ' Selecting the whole number on focus lets typing replace the port. For 3775, four
+            ' characters are selected.
+            nudPort.Select(0, nudPort.Value.ToString(App.ICul).Length)
+
+        End Sub
+
+        ''' <summary>
+        ''' The host is accepted only if a DNS lookup on it succeeds. On any lookup failure the
+        ''' dialog stays open and the host field is focused and selected again. The resolved
+        ''' addresses are not kept.
+        ''' </summary>
+        Protected Overrides Function OnValidate() As Boolean
+
+            Try
+                Dim ips As Net.IPAddress() = System.Net.Dns.GetHostAddresses(txtHostOrIP.Text)
+                Return True
+
+            Catch
+                MsgBox(App.L("ConnectServerDialog.HostError"), MsgBoxStyle.Critical)
+                txtHostOrIP.Focus()
+                txtHostOrIP.SelectAll()
+                Return False
+            End Try
+
+        End Function
+
+        Friend ReadOnly Property IFaceIP() As String
+            Get
+                Return txtHostOrIP.Text.Trim()
+            End Get
+        End Property
+
+        Friend ReadOnly Property Port() As Integer
+            Get
+                Return CInt(nudPort.Value)
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' The reply is read as an Int32 port followed by two length-prefixed ASCII strings (name,
+        ''' then protocol). A shorter reply makes the reads throw.
+        ''' </summary>
+        Private Sub AD_ResponseReceived(ByVal sender As Object, _
+                                        ByVal e As Network.ResponseEventArgs) Handles AD.ResponseReceived
+
+            Dim label As String
+            Dim b() As Byte = e.Data
+            Dim respPort As Integer
+            Dim respName As String
+            Dim respProt As String
+
+            Using ms As New IO.MemoryStream
+                ms.Write(b, 0, b.Length)
+                ms.Position = 0
+
+                Using reader As New IO.BinaryReader(ms, System.Text.Encoding.ASCII)
+                    respPort = reader.ReadInt32
+                    respName = reader.ReadString
+                    respProt = reader.ReadString
+                End Using
+            End Using
+
+            label = respName _
+                & " (" & e.Source.Address.ToString _
+                & ":" & respPort.ToString(App.ICul) & ")" _
+                & " - " & respProt
+            ' A reply may arrive off the UI thread, so adding the list item is marshalled to it.
+            If Me.InvokeRequired Then
+                Me.Invoke(New AddADEntryDelegate(AddressOf AddADEntry), New Object() {label})
+            Else
+                AddADEntry(label)
+            End If
+
+        End Sub
+
+        Private Delegate Sub AddADEntryDelegate(ByVal Label As String)
+        Private Sub AddADEntry(ByVal Label As String)
+
+            lvAD.Items.Add(Label)
+
+        End Sub
+
+        Private Sub lvAD_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles lvAD.SelectedIndexChanged
+
+            If lvAD.SelectedIndices.Count = 1 Then
+                Dim Text As String = lvAD.SelectedItems(0).Text
+                Dim text_idx_start As Integer = Text.IndexOf("(") + 1
+                Dim text_idx_end As Integer = Text.IndexOf(")")
+                Dim text_idx As String = Text.Substring(text_idx_start, text_idx_end - text_idx_start)
+
+                txtHostOrIP.Text = text_idx.Substring(0, text_idx.IndexOf(":"))
+                nudPort.Value = CInt(text_idx.Substring(text_idx.IndexOf(":") + 1))
+            End If
+
+        End Sub
+
+    End Class
+End Namespace
