@@ -381,7 +381,7 @@ Public Module OS
                 End Select
             Case 6
                 Dim OSEdition As String = String.Empty
-                Dim Product As NativeTypes.Product
+                Dim Product As OS.Editions
                 If OSVersionInfo.OSVersionInfoSize > 0 Then
                     If NativeMethods.GetProductInfo(OSVersionInfo.MajorVersion, OSVersionInfo.MinorVersion, OSVersionInfo.ServicePackMajor, OSVersionInfo.ServicePackMinor, Product) Then
                         ' The edition is the name of the Product member with underscores turned
@@ -408,7 +408,7 @@ Public Module OS
                 End Select
             Case 10
                 Dim OSEdition As String = String.Empty
-                Dim Product As NativeTypes.Product
+                Dim Product As OS.Editions
                 If OSVersionInfo.OSVersionInfoSize > 0 Then
                     If NativeMethods.GetProductInfo(OSVersionInfo.MajorVersion, OSVersionInfo.MinorVersion, OSVersionInfo.ServicePackMajor, OSVersionInfo.ServicePackMinor, Product) Then
                         OSEdition = " " & Product.ToString.Replace("_"c, " "c)
