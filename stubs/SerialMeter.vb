@@ -1,0 +1,5 @@
+Public Module SerialMeter
+    Public Sub Run(ByVal ParamArray Args As Object())
+        Throw New NotImplementedException
+    End Sub
+End Module
