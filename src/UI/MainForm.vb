@@ -1027,7 +1027,7 @@ Partial Friend NotInheritable Class MainForm
 		Dim Store As Core.DataStore = App.Data.GetRegionData(lvLog.SelectedIndices(0), lvLog.SelectedIndices(lvLog.SelectedIndices.Count - 1))
 
 		Using DLG As New SaveFileDialog
-			DLG.Filter = App.L("MainForm.File.SaveFilter") : DLG.FilterIndex = 2
+			DLG.Filter = SaveFilter() : DLG.FilterIndex = 2
 			If DLG.ShowDialog() = DialogResult.OK Then
 				Select Case DLG.FilterIndex
 					Case 1 : Store.SaveAsXml(DLG.FileName)
@@ -1322,7 +1322,7 @@ Partial Friend NotInheritable Class MainForm
 			Case Else : Throw New Exception("Unknown warning state!")
 		End Select
 
-		If MinValue <> MaxValue AndAlso App.LastFrame.Primary.UnitValue > MaxValue AndAlso App.LastFrame.Primary.UnitValue < MinValue Then
+		If MinValue <> MaxValue AndAlso App.LastFrame IsNot Nothing AndAlso App.LastFrame.Primary.UnitValue > MaxValue AndAlso App.LastFrame.Primary.UnitValue < MinValue Then
 			ShowWarn = True
 		End If
 
