@@ -267,6 +267,8 @@ Friend NotInheritable Class DataStore
     ''' their kind), so LoadFromXml reads the log back whole.
     ''' </summary>
     Friend Sub SaveAsXml(ByVal FileName As String)
+        ' Auto save writes to the Desktop folder, which a Linux account may not have yet.
+        Directory.CreateDirectory(Path.GetDirectoryName(Path.GetFullPath(FileName)))
         Dim Settings As New XmlWriterSettings
         Settings.Indent = True
         Settings.Encoding = New UTF8Encoding(False)
