@@ -6,7 +6,7 @@ Imports System.Threading
 ''' <summary>
 ''' Starts the program once, through App.Main on a thread of its own, and drives its main form on
 ''' that thread. Every other window that opens (message boxes, dialogs) is recorded in Seen as
-''' "title|text" and closed, unless OnWindow takes it.
+''' "type|title|text" and closed, unless OnWindow takes it.
 ''' </summary>
 Friend Module Ui
 
@@ -59,7 +59,7 @@ Friend Module Ui
             F.BeginInvoke(Sub()
                               If OnWindow IsNot Nothing AndAlso OnWindow(F) Then Return
                               SyncLock Seen
-                                  Seen.Add(F.Text & "|" & MessageText(F))
+                                  Seen.Add(F.GetType.Name & "|" & F.Text & "|" & MessageText(F))
                               End SyncLock
                               F.Close()
                           End Sub)
