@@ -36,11 +36,15 @@ Friend NotInheritable Class Localization
         Get
             Dim Result As New List(Of String)
             For Each Name As String In GetType(Localization).Assembly.GetManifestResourceNames
-                If Name.StartsWith(Prefix, StringComparison.Ordinal) AndAlso Name.EndsWith(".txt", StringComparison.Ordinal) Then
-                    Dim Code As String = Name.Substring(Prefix.Length, Name.Length - Prefix.Length - 4)
-                    Result.Add(If(Code = "txt", "", Code.TrimEnd("."c)))
+                ' "NS.Texts.txt" is English; "NS.Texts.xx.txt" gives "xx".
+                If Name = Prefix & "txt" Then
+                    Result.Add("")
+                ElseIf Name.StartsWith(Prefix, StringComparison.Ordinal) AndAlso Name.EndsWith(".txt", StringComparison.Ordinal) Then
+                    Result.Add(Name.Substring(Prefix.Length, Name.Length - Prefix.Length - 4))
                 End If
             Next
+            ' English ("") first, then by code.
+            Result.Sort(StringComparer.Ordinal)
             Return Result
         End Get
     End Property
