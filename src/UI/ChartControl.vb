@@ -122,10 +122,11 @@ Friend Partial NotInheritable Class ChartControl
     ''' and max 10, a height of 202 puts 10 at 2, 5 at 101 and 0 at 200.
     ''' </summary>
     Private Function GetYPos(ByVal Value As Double) As Single
-        ' A flat range or a single legend entry cannot be scaled, so everything is drawn at
-        ' mid-height.
-        If MinToUse = MaxNumToUse Then Return ChartBounds.Height \ 2
+        ' A single legend entry or a flat range cannot be scaled, so it is drawn at mid-height;
+        ' +Infinity beside other labels stays at the top even over a flat range.
         If LegendPositions.Length <= 1 Then Return ChartBounds.Height \ 2
+        If Not App.IsNumeric(Value) Then Return 1
+        If MinToUse = MaxNumToUse Then Return ChartBounds.Height \ 2
 
         Dim Pos As Single
         Dim ChartHeight As Single = ChartBounds.Height - 2.0F
