@@ -70,10 +70,11 @@ Public Class RecordingTests
     Public Sub FirstFrameOfANewUnitIsDroppedThenFramesAreRecordedAndShown()
         Fresh()
         Ui.Run(Sub() App.LastUnit = Nothing)
-        ' The labels are updated from the still empty store before the first entry is added.
-        Feed(0.001, 0.002, Double.PositiveInfinity, 0.003)
-        Assert.Equal({0.002, Double.PositiveInfinity, 0.003}, Recorded())
-        Assert.Equal(3, Ui.Run(Function() DirectCast(Ui.GetField("lvLog"), ListView).Items.Count))
+        ' The labels are updated before each frame is stored: from the still empty store for the
+        ' first, so the last frame here shows the statistics of the ones before it.
+        Feed(0.001, 0.002, Double.PositiveInfinity, 0.003, 0.0025)
+        Assert.Equal({0.002, Double.PositiveInfinity, 0.003, 0.0025}, Recorded())
+        Assert.Equal(4, Ui.Run(Function() DirectCast(Ui.GetField("_lvLog"), ListView).Items.Count))
         Dim Sep As String = App.SCul.NumberFormat.NumberDecimalSeparator
         Assert.Equal("2" & Sep & "000 mV", Text("lblMin"))
         Assert.Equal("∞ + 3" & Sep & "000 mV", Text("lblMax"))
@@ -82,6 +83,8 @@ Public Class RecordingTests
     <Fact>
     Public Sub PauseRecordsNothingUntilSwitchedOff()
         Fresh()
+        ' A range set before any frame arrived: Pause's warning update must not need a frame.
+        Ui.SetField("MinValue", -10.0) : Ui.SetField("MaxValue", 10.0)
         Ui.Call("MenuPause_Click", Nothing, EventArgs.Empty)
         Feed(1, 2)
         Ui.Call("MenuPause_Click", Nothing, EventArgs.Empty)
@@ -109,7 +112,7 @@ Public Class RecordingTests
         Ui.Call("MenuAdvancedManual_Click", Nothing, EventArgs.Empty)
         Feed(1, 2)
         Assert.Empty(Recorded())
-        Assert.True(Ui.Run(Function() DirectCast(Ui.GetField("btnTrigger"), Button).Visible))
+        Assert.True(Ui.Run(Function() DirectCast(Ui.GetField("_btnTrigger"), Button).Visible))
         Ui.Call("btnTrigger_Click", Nothing, EventArgs.Empty)
         Assert.Equal({2.0}, Recorded())
     End Sub
@@ -180,7 +183,7 @@ Public Class RecordingTests
                     ChooseFile(File, Extension)
                     Ui.Call("MenuFileOpen_Click", Nothing, EventArgs.Empty)
                     Assert.Equal(Saved, Ui.Run(Function() App.Data.Items.ToList()))
-                    Assert.Equal(3, Ui.Run(Function() DirectCast(Ui.GetField("lvLog"), ListView).Items.Count))
+                    Assert.Equal(3, Ui.Run(Function() DirectCast(Ui.GetField("_lvLog"), ListView).Items.Count))
             End Select
         Finally
             Ui.OnWindow = Nothing
@@ -194,7 +197,7 @@ Public Class RecordingTests
         Feed(1, 2, 3, 4)
         Dim File As String = Path.Combine(Path.GetTempPath(), "core_sel_" & Guid.NewGuid.ToString("N") & ".txt")
         Try
-            Dim Log As ListView = DirectCast(Ui.GetField("lvLog"), ListView)
+            Dim Log As ListView = DirectCast(Ui.GetField("_lvLog"), ListView)
             Ui.Run(Sub()
                        Log.SelectedIndices.Add(1) : Log.SelectedIndices.Add(2)
                    End Sub)
