@@ -7,7 +7,17 @@ Imports TelviZa.Core
 ''' What MainForm records from the frames its connection hands it, with each Advanced filter, and
 ''' its file jobs: the save dialogs, File > Open, the log's selection save and auto save.
 ''' </summary>
-Public Class RecordingTests
+Public Class RecordingTests : Implements IDisposable
+
+    ''' <summary>
+    ''' Leaves the program as it started for the other test classes: empty log, no unit, no
+    ''' filters, the start's LCD.
+    ''' </summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Fresh()
+        Ui.Run(Sub() App.LastUnit = Nothing)
+        Ui.Call("CheckLCD", "TelviZa.Devices.Dummy")
+    End Sub
 
     ''' <summary>
     ''' File > New with every filter off and the unit "V" already known, so the next frame counts.
@@ -115,6 +125,8 @@ Public Class RecordingTests
         Assert.True(Ui.Run(Function() DirectCast(Ui.GetField("_btnTrigger"), Button).Visible))
         Ui.Call("btnTrigger_Click", Nothing, EventArgs.Empty)
         Assert.Equal({2.0}, Recorded())
+        Ui.Call("MenuAdvancedManual_Click", Nothing, EventArgs.Empty)
+        Assert.False(Ui.Run(Function() DirectCast(Ui.GetField("_btnTrigger"), Button).Visible))
     End Sub
 
     <Fact>

@@ -1341,11 +1341,15 @@ Partial Friend NotInheritable Class MainForm
 		UpdateWarnRegion(WarnState.Processing, 0)
 		HideNoData = True : lvLog.BeginUpdate() : lvLog.Items.Clear()
 		Dim LastPercent As Integer = -1
+		' Mono's ListView paints during DoEvents even inside BeginUpdate, with item positions not yet laid
+		' out for added rows, so the rows are added in one go after the loop.
+		Dim Rows As New List(Of ListViewItem)
 		For i As Integer = 0 To App.Data.Count - 1
-			lvLog.Items.Add(New ListViewItem(New String() {"", lvLog.Items.Count.ToString(App.SCul), App.Data(i).DateTime.ToString(App.SCul), If(Not Double.IsInfinity(App.Data(i).Value), App.Data(i).Value.ToString(App.SCul), "∞"), App.Data(i).Range & App.Data(i).Unit}))
+			Rows.Add(New ListViewItem(New String() {"", Rows.Count.ToString(App.SCul), App.Data(i).DateTime.ToString(App.SCul), If(Not Double.IsInfinity(App.Data(i).Value), App.Data(i).Value.ToString(App.SCul), "∞"), App.Data(i).Range & App.Data(i).Unit}))
 			Dim Percent As Integer = CInt((i / App.Data.Count) * 100.0R)
 			If Percent <> LastPercent Then UpdateWarnRegion(WarnState.Processing, Percent) : LastPercent = Percent
 		Next
+		lvLog.Items.AddRange(Rows.ToArray())
 		lvLog.EnsureVisible(lvLog.Items.Count - 1)
 		lvLog.EndUpdate() : HideNoData = False
 		If App.Connection Is Nothing Then
