@@ -204,6 +204,35 @@ Public Class RecordingTests : Implements IDisposable
     End Sub
 
     <Fact>
+    Public Sub ALogOpenedAtTheStartFillsTheUnpaintedList()
+        Fresh()
+        Dim Log As New DataStore
+        For i As Integer = 0 To 299
+            Log.AddEntry(New DataStore.DataEntry With {.DateTime = Date.Now.AddSeconds(i), .Value = i, .Range = "m", .Unit = "V", .UnitValue = i / 1000})
+        Next
+        Dim File As String = Path.Combine(Path.GetTempPath(), "core_open_" & Guid.NewGuid.ToString("N") & ".xml")
+        Dim List As ListView = DirectCast(Ui.GetField("_lvLog"), ListView)
+        Try
+            Log.SaveAsXml(File)
+            ' What MainForm_Shown does with a file argument, while the log is being painted as it
+            ' is at the start (here: a timer asks for it again and again).
+            Ui.Run(Sub()
+                       Using Repaint As New Timer With {.Interval = 1}
+                           AddHandler Repaint.Tick, Sub() List.Invalidate(True)
+                           Repaint.Start()
+                           App.Data.LoadFromXml(File)
+                           Ui.Call("UpdateLabels") : Ui.Call("ResetListview")
+                       End Using
+                   End Sub)
+            Ui.Settle()
+            Assert.Equal(300, Ui.Run(Function() List.Items.Count))
+            Assert.Equal("299" & App.SCul.NumberFormat.NumberDecimalSeparator & "000 mV", Text("lblMax"))
+        Finally
+            IO.File.Delete(File)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SelectionSaveWritesTheSelectedSpanAsTheChosenType()
         Fresh()
         Feed(1, 2, 3, 4)
