@@ -18,27 +18,29 @@ Friend Class TelviZa_4960 : Inherits LcdBase
 
     Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
         ' The base fills the background and draws the border, then leaves PageUnit at Point: every
-        ' position below is in points.
+        ' position below is in points. Mono's GDI+ places text at the position taken as pixels
+        ' (a quarter less), so the rows are laid out to keep clear of each other either way: the
+        ' unit sits right of the value and below its digits, the secondary value below that.
         MyBase.OnPaint(e)
         Dim g As Graphics = e.Graphics
         Dim Frame As Devices.Device = Data
         If Frame Is Nothing Then GrayOut(g) : Return
 
-        If Frame.Batt Then DrawSymbol(LcdSymbol.Battery, New Point(4, 4), g)
+        If Frame.Batt Then DrawSymbol(LcdSymbol.Battery, New Point(160, 3), g)
 
         If Double.IsPositiveInfinity(Frame.Primary.Value) Then
-            DrawBigLCD("  OL", New Point(2, 14), g)
+            DrawBigLCD("  OL", New Point(2, 12), g)
             DrawBargraph(BarMaximum + 1, BarMaximum, True, New Point(4, 88), g)
         Else
-            DrawBigLCD(FormatValue(Frame.Primary.Value), New Point(2, 14), g)
+            DrawBigLCD(FormatValue(Frame.Primary.Value), New Point(2, 12), g)
             DrawBargraph(BarValue(Frame.Primary.Value), BarMaximum, False, New Point(4, 88), g)
         End If
-        DrawLCD(Frame.Primary.Range & Frame.Primary.Unit, New Point(134, 30), g)
+        DrawLCD(Frame.Primary.Range & Frame.Primary.Unit, New Point(120, 50), g)
 
         ' A reading without a unit is no secondary reading.
         If Not String.IsNullOrEmpty(Frame.Secondary.Unit) Then
             Dim Text As String = If(Double.IsPositiveInfinity(Frame.Secondary.Value), "OL", FormatValue(Frame.Secondary.Value))
-            DrawSmallLCD(Text & " " & Frame.Secondary.Range & Frame.Secondary.Unit, New Point(6, 64), g)
+            DrawSmallLCD(Text & " " & Frame.Secondary.Range & Frame.Secondary.Unit, New Point(4, 70), g)
         End If
     End Sub
 
