@@ -27,7 +27,17 @@ Public Class StartTests
     Public Sub AnExceptionInAHandlerShowsTheErrorDialogAndTheWindowStays()
         Dim Form As Form = Ui.MainForm
         Dim Mark As Integer = Ui.Mark()
-        Ui.Run(Sub() Form.BeginInvoke(New Action(Sub() Throw New InvalidOperationException("a fault in a handler"))))
+        ' A paint handler of the logo fails once; the window message loop hands the fault on.
+        Ui.Run(Sub()
+                   Dim Logo As Control = Form.Controls.Cast(Of Control).First(Function(c) c.GetType.Name = "Logo")
+                   Dim Faulty As PaintEventHandler = Nothing
+                   Faulty = Sub(sender, e)
+                                RemoveHandler Logo.Paint, Faulty
+                                Throw New InvalidOperationException("a fault in a handler")
+                            End Sub
+                   AddHandler Logo.Paint, Faulty
+                   Logo.Invalidate()
+               End Sub)
         Assert.True(Ui.WaitFor(Function() Ui.SeenSince(Mark).Any(Function(s) s.StartsWith("ErrorDialog|"))), String.Join(vbLf, Ui.SeenSince(Mark)))
         Assert.True(Ui.Run(Function() Form.Visible))
     End Sub
