@@ -107,7 +107,7 @@ Public Class DeviceTests
         Assert.Equal("TelviZa 4960|True|False|False", State)
         Assert.IsType(Of Virtual_Meter)(App.Device)
         Ui.Call("MenuConnection_Popup", Form, EventArgs.Empty)
-        Dim Menu As MenuItem = DirectCast(Ui.GetField("MenuConnectionDevice"), MenuItem)
+        Dim Menu As MenuItem = DirectCast(Ui.GetField("_MenuConnectionDevice"), MenuItem)
         Assert.Equal(String.Format(App.ICul, App.L("MainForm.Menu.ConnectionDevice"), "Virtual Meter"), Ui.Run(Function() Menu.Text))
         Assert.Equal("TelviZa.UI.LCD.TelviZa_4960", Ui.GetField("Lcd").GetType.FullName)
     End Sub
