@@ -97,19 +97,24 @@ Public Class DeviceTests
         Try
             Ui.Run(Sub() App.Device = New TelviZa_4960(New Byte() {}))
             Ui.Call("MenuConnectionDevice_Click", Form, EventArgs.Empty)
+            Ui.OnWindow = Nothing
+            Assert.IsType(Of Virtual_Meter)(App.Device)
+            Ui.Call("MenuConnection_Popup", Form, EventArgs.Empty)
         Finally
             Ui.OnWindow = Nothing
+            Ui.Run(Sub() App.Device = New TelviZa_4960(New Byte() {}))
         End Try
+        Dim LcdType As String = Ui.GetField("Lcd").GetType.FullName
+        ' Back to the start's LCD for the other tests.
+        Ui.Call("CheckLCD", "TelviZa.UI.LCD.Dummy")
 
         Dim UsbSerialLan As String = String.Join(", ", {"UsbHid", "Serial", "UdpNetwork"}.Select(Function(k) App.L("ConnectionType." & k)))
         Assert.Equal({"TelviZa 4960|Environment|" & String.Format(App.ICul, App.L("DeviceDialog.DeviceInfo"), "TZ4960", UsbSerialLan),
                       "Virtual Meter|HandDMM|" & String.Format(App.ICul, App.L("DeviceDialog.DeviceInfo"), "-", "Simulator")}, Rows)
         Assert.Equal("TelviZa 4960|True|False|False", State)
-        Assert.IsType(Of Virtual_Meter)(App.Device)
-        Ui.Call("MenuConnection_Popup", Form, EventArgs.Empty)
         Dim Menu As MenuItem = DirectCast(Ui.GetField("_MenuConnectionDevice"), MenuItem)
         Assert.Equal(String.Format(App.ICul, App.L("MainForm.Menu.ConnectionDevice"), "Virtual Meter"), Ui.Run(Function() Menu.Text))
-        Assert.Equal("TelviZa.UI.LCD.TelviZa_4960", Ui.GetField("Lcd").GetType.FullName)
+        Assert.Equal("TelviZa.UI.LCD.TelviZa_4960", LcdType)
     End Sub
 
     ''' <summary>
