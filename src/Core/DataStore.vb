@@ -30,7 +30,7 @@ Friend NotInheritable Class DataStore
 
     ''' <summary>
     ''' The SI prefixes a value is scaled to, with their powers of ten. The order matters:
-    ''' ChoosePrefix steps through them from small to large.
+    ''' ScaleAndRound steps through them from small to large.
     ''' </summary>
     Private Shared ReadOnly Prefixes As String() = {"p", "n", "µ", "m", "", "k", "M", "G", "T"}
     Private Shared ReadOnly PrefixPowers As Integer() = {-12, -9, -6, -3, 0, 3, 6, 9, 12}
@@ -208,7 +208,8 @@ Friend NotInheritable Class DataStore
 
     ''' <summary>
     ''' The entries from StartIndex to EndIndex, both included, as a new store. Its StartOffset
-    ''' adds StartIndex to this store's, so a cut of a cut still knows its outer position.
+    ''' adds StartIndex to this store's, so a cut of a cut still knows its outer position. An end
+    ''' past the last entry stops there (the chart's pixel-to-index rounding can reach Count).
     ''' </summary>
     Friend Function GetRegionData(ByVal StartIndex As Integer, ByVal EndIndex As Integer) As DataStore
         EndIndex = Math.Min(EndIndex, Entries.Count - 1)
