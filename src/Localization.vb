@@ -3,12 +3,13 @@ Imports System.IO
 
 ''' <summary>
 ''' The texts of every screen. Each language ships as the embedded resource NS + ".Texts.txt"
-''' (English, the default) or NS + ".Texts.xx.txt" (xx the two-letter code): one "Key=Value" a
+''' (English, the default) or NS + ".Texts_xx.txt" (xx the two-letter code; the build would put a
+''' "Texts.xx.txt" into a satellite assembly instead): one "Key=Value" a
 ''' line, "\n" in a value is a line break, lines starting with "#" are comments.
 ''' </summary>
 Friend NotInheritable Class Localization
 
-    Private Const Prefix As String = NS & ".Texts."
+    Private Const Prefix As String = NS & ".Texts"
     Private ReadOnly Tables As New Dictionary(Of String, Dictionary(Of String, String))
     Private _Language As String = ""
 
@@ -36,11 +37,11 @@ Friend NotInheritable Class Localization
         Get
             Dim Result As New List(Of String)
             For Each Name As String In GetType(Localization).Assembly.GetManifestResourceNames
-                ' "NS.Texts.txt" is English; "NS.Texts.xx.txt" gives "xx".
-                If Name = Prefix & "txt" Then
+                ' "NS.Texts.txt" is English; "NS.Texts_xx.txt" gives "xx".
+                If Name = Prefix & ".txt" Then
                     Result.Add("")
-                ElseIf Name.StartsWith(Prefix, StringComparison.Ordinal) AndAlso Name.EndsWith(".txt", StringComparison.Ordinal) Then
-                    Result.Add(Name.Substring(Prefix.Length, Name.Length - Prefix.Length - 4))
+                ElseIf Name.StartsWith(Prefix & "_", StringComparison.Ordinal) AndAlso Name.EndsWith(".txt", StringComparison.Ordinal) Then
+                    Result.Add(Name.Substring(Prefix.Length + 1, Name.Length - Prefix.Length - 5))
                 End If
             Next
             ' English ("") first, then by code.
@@ -73,7 +74,7 @@ Friend NotInheritable Class Localization
             Dim Table As Dictionary(Of String, String) = Nothing
             If Tables.TryGetValue(Language, Table) Then Return Table
             Table = New Dictionary(Of String, String)
-            Dim Name As String = If(Language = "", Prefix & "txt", Prefix & Language & ".txt")
+            Dim Name As String = If(Language = "", Prefix & ".txt", Prefix & "_" & Language & ".txt")
             Using s As Stream = GetType(Localization).Assembly.GetManifestResourceStream(Name)
                 If s IsNot Nothing Then
                     Using Reader As New StreamReader(s, Text.Encoding.UTF8)

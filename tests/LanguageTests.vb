@@ -14,19 +14,27 @@ Public Class LanguageTests
     ''' Picks a language from File > Language; the item text starts with the two-letter code.
     ''' </summary>
     Private Shared Sub Choose(ByVal Code As String)
-        Dim MenuFileLanguage As MenuItem = DirectCast(Ui.GetField("MenuFileLanguage"), MenuItem)
+        Dim MenuFileLanguage As MenuItem = Member(Of MenuItem)("MenuFileLanguage")
         Ui.Call("MenuFileLanguage_Popup", MenuFileLanguage, EventArgs.Empty)
         Dim Item As MenuItem = Ui.Run(Function() MenuFileLanguage.MenuItems.Cast(Of MenuItem).First(Function(m) m.Text.StartsWith(Code, StringComparison.Ordinal)))
         Ui.Call("MenuFileLanguageItem_Click", Item, EventArgs.Empty)
     End Sub
 
+    ''' <summary>
+    ''' A control or menu of the main window; WithEvents ones are properties.
+    ''' </summary>
+    Private Shared Function Member(Of T)(ByVal Name As String) As T
+        Dim P As Reflection.PropertyInfo = Ui.MainForm.GetType.GetProperty(Name, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+        Return DirectCast(If(P Is Nothing, Ui.GetField(Name), Ui.Run(Function() P.GetValue(Ui.MainForm))), T)
+    End Function
+
     <Fact>
     Public Sub FileLanguageListsEnglishAndGermanAndSwitchingRelabelsTheWindow()
-        Dim MenuFileLanguage As MenuItem = DirectCast(Ui.GetField("MenuFileLanguage"), MenuItem)
-        Dim MenuFile As MenuItem = DirectCast(Ui.GetField("MenuFile"), MenuItem)
-        Dim Log As ListView = DirectCast(Ui.GetField("lvLog"), ListView)
-        Dim Chart As Control = DirectCast(Ui.GetField("Chart"), Control)
-        Dim Lcd As Control = DirectCast(Ui.GetField("Lcd"), Control)
+        Dim MenuFileLanguage As MenuItem = Member(Of MenuItem)("MenuFileLanguage")
+        Dim MenuFile As MenuItem = Member(Of MenuItem)("MenuFile")
+        Dim Log As ListView = Member(Of ListView)("lvLog")
+        Dim Chart As Control = Member(Of Control)("Chart")
+        Dim Lcd As Control = Member(Of Control)("Lcd")
         Try
             For Each Code As String In {"de", "en"}
                 Choose(Code)
@@ -72,7 +80,7 @@ Public Class LanguageTests
             {"MainForm.Warning.BattEmpty", 1}, {"MainForm.Warning.NetConnect.ReceivingData", 1},
             {"MainForm.Warning.NetConnect.ProcessingData.Message", 1}, {"MainForm.Warning.IntervallTrigger.Message", 1},
             {"MainForm.Warning.RegionWaiting.Message", 2}, {"StartServerDialog.YourIPs", 1}}
-        Dim En As List(Of String) = Keys("TelviZa.Texts.txt"), De As List(Of String) = Keys("TelviZa.Texts.de.txt")
+        Dim En As List(Of String) = Keys("TelviZa.Texts.txt"), De As List(Of String) = Keys("TelviZa.Texts_de.txt")
         Assert.Equal(En.OrderBy(Function(k) k), De.OrderBy(Function(k) k))
         Assert.Equal(En.Count, En.Distinct.Count)
         For Each Key As String In En
