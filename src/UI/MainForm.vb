@@ -731,7 +731,8 @@ Partial Friend NotInheritable Class MainForm
 
 
 	Private Sub MenuFileLanguage_Popup(ByVal sender As Object, ByVal e As EventArgs) Handles MenuFileLanguage.Popup
-		For Each MenuItem As MenuItem In MenuFileLanguage.MenuItems
+		' Dispose takes each item out of MenuItems, so a copy is walked.
+		For Each MenuItem As MenuItem In MenuFileLanguage.MenuItems.Cast(Of MenuItem).ToArray()
 			If MenuItem Is Nothing Then Continue For
 			RemoveHandler MenuItem.Click, AddressOf MenuFileLanguageItem_Click
 			MenuItem.Dispose()
