@@ -123,7 +123,8 @@ Public Module ReportServer
         Dim Out As New StringBuilder
         Out.AppendLine(Got.Method & " " & Got.Url)
         For Each Field As KeyValuePair(Of String, String) In Got.Fields
-            Out.AppendLine("  " & Field.Key & ": " & Field.Value)
+            ' Lines after a value's first are indented under it.
+            Out.AppendLine("  " & Field.Key & ": " & Field.Value.Replace(vbCrLf, vbLf).Replace(vbLf, Environment.NewLine & New String(" "c, Field.Key.Length + 4)))
         Next
         Console.Write(Out.ToString())
 
