@@ -69,7 +69,7 @@ Public Class OnlineTests
     End Sub
 
     ''' <summary>
-    ''' An exception in a handler opens the error dialog; its Send posts the full trace.
+    ''' An unhandled exception opens the error dialog; its Send posts the full trace.
     ''' </summary>
     <Theory>
     <InlineData(True)>
@@ -77,8 +77,16 @@ Public Class OnlineTests
     Public Sub TheErrorDialogSendsTheTraceOrShowsTheFailureAndStays(ByVal Reachable As Boolean)
         If Not Reachable Then Listener.Stop()
         Dim Expected As String = If(Reachable, App.L("ErrorDialog.Success"), FailureHead("ErrorDialog.Failure"))
+        Dim Fault As Exception = Nothing
+        Try
+            Throw New InvalidOperationException("a fault to report")
+        Catch ex As InvalidOperationException
+            Fault = ex
+        End Try
+        ' Mono keeps an exception thrown in a BeginInvoke callback for EndInvoke, so the fault is
+        ' handed to the program's ThreadException handler as the message loop would hand it.
         Dim Dialog As Form = Send(Of Global.TelviZa.UI.ErrorDialog)(
-            Sub() Ui.MainForm.BeginInvoke(New Action(Sub() Throw New InvalidOperationException("a fault to report"))),
+            Sub() Ui.MainForm.BeginInvoke(New Action(Sub() Application.OnThreadException(Fault))),
             "what I did", Expected)
         Stays(Dialog, Not Reachable)
         If Not Reachable Then Return
