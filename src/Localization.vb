@@ -4,8 +4,8 @@ Imports System.IO
 ''' <summary>
 ''' The texts of every screen. Each language ships as the embedded resource NS + ".Texts.txt"
 ''' (English, the default) or NS + ".Texts_xx.txt" (xx the two-letter code; the build would put a
-''' "Texts.xx.txt" into a satellite assembly instead): one "Key=Value" a
-''' line, "\n" in a value is a line break, lines starting with "#" are comments.
+''' "Texts.xx.txt" into a satellite assembly instead): one "Key=Value" a line, "\n" in a value
+''' is a line break, lines starting with "#" are comments.
 ''' </summary>
 Friend NotInheritable Class Localization
 
