@@ -101,7 +101,7 @@ Public Class LanguageTests
         For Each Code As String In {"en", "de"}
             Assert.Equal(5, App.L("TriggerDialogs.TriggerValues", Code).Split(Environment.NewLine.ToCharArray, StringSplitOptions.RemoveEmptyEntries).Length)
             Assert.Equal({"*.xml", "*.*", "*.csv", "*.txt"}, Patterns(App.L("MainForm.File.OpenFilter", Code)))
-            Assert.Equal({"*.xml", "*.csv", "*.csv", "*.txt"}, Patterns(App.L("MainForm.File.SaveFilter", Code)))
+            Assert.Equal({"*.xml", "*.*", "*.csv", "*.txt"}, Patterns(App.L("MainForm.File.SaveFilter", Code)))
             Assert.Equal({"*.png", "*.bmp", "*.jpg"}, Patterns(App.L("ChartControl.Context.SaveImageFilter", Code)))
             Assert.Equal({"*.png", "*.bmp", "*.jpg"}, Patterns(App.L("LCD.Context.SaveImageFilter", Code)))
             Assert.EndsWith(" ", App.L("MainForm.ConnectedWith", Code))
