@@ -4,6 +4,7 @@ Imports TelviZa.UI
 
 ''' <summary>
 ''' The chart beside the log, as MainForm holds it: legend, Y mapping, drawing and the detail view.
+''' MainForm declares Chart and lvLog WithEvents, so their fields are _Chart and _lvLog.
 ''' </summary>
 Public Class ChartTests
 
@@ -11,7 +12,7 @@ Public Class ChartTests
 
     Private Shared ReadOnly Property Chart() As ChartControl
         Get
-            Return DirectCast(Ui.GetField("Chart"), ChartControl)
+            Return DirectCast(Ui.GetField("_Chart"), ChartControl)
         End Get
     End Property
 
@@ -49,10 +50,11 @@ Public Class ChartTests
     <InlineData("plain")>
     <InlineData("flat")>
     <InlineData("infinity")>
+    <InlineData("flat infinity")>
     Public Sub LegendAndYMappingFollowTheRange(ByVal Kind As String)
         Dim Values As Double() = Enumerable.Range(0, 11).Select(Function(i) CDbl(i)).ToArray()
-        If Kind = "flat" Then Values = Enumerable.Repeat(5.0R, 11).ToArray()
-        If Kind = "infinity" Then Values(3) = Double.PositiveInfinity
+        If Kind.StartsWith("flat") Then Values = Enumerable.Repeat(5.0R, 11).ToArray()
+        If Kind.EndsWith("infinity") Then Values(3) = Double.PositiveInfinity
         Load(Values)
 
         Dim Size As Size = Ui.Run(Function() Chart.Size)
@@ -63,7 +65,7 @@ Public Class ChartTests
         ' Legend at the left, chart to its right, both inside the 1 px border.
         Assert.Equal(New Rectangle(1, 1, LegendBounds.Width, Size.Height - 2), LegendBounds)
         Assert.Equal(New Rectangle(LegendBounds.Right, 1, Size.Width - 1 - LegendBounds.Right, Size.Height - 2), ChartBounds)
-        Assert.True(TextSize.Width > 0 AndAlso LegendBounds.Width > TextSize.Width)
+        Assert.True(TextSize.Width > 0 AndAlso LegendBounds.Width > TextSize.Width, "legend width")
         Assert.Equal(LegendValues.Length, LegendTexts.Length)
         Assert.Equal(LegendValues.Length, Positions.Length)
         Assert.All(LegendTexts, Sub(t) Assert.EndsWith("V", t))
@@ -87,6 +89,10 @@ Public Class ChartTests
                 Assert.Equal(H - 2.0F, Positions.Last(), 3)
                 ' The finite labels keep room below +Infinity.
                 Assert.True(Positions(1) > Positions(0) + TextSize.Height \ 2, String.Join(" ", Positions))
+            Case "flat infinity"
+                ' The flat readings stay at mid-height, +Infinity at the top.
+                Assert.Equal({Double.PositiveInfinity, 5.0R}, LegendValues)
+                Assert.Equal({1.0F, CSng(H \ 2)}, Positions)
         End Select
         For i As Integer = 1 To Positions.Length - 1
             Assert.True(Positions(i) > Positions(i - 1), String.Join(" ", Positions))
@@ -101,8 +107,9 @@ Public Class ChartTests
         Assert.Equal(ChartBounds.Size, Image.Size)
         Dim IsBlue = Function(x As Integer, y As Integer) Enumerable.Range(y - 2, 5).Any(
             Function(yy) yy >= 0 AndAlso yy < H AndAlso Image.GetPixel(x, yy).B > 200 AndAlso Image.GetPixel(x, yy).R < 80)
-        Assert.True(IsBlue(CInt(Top * PtWidth), If(Kind = "flat", H \ 2, 1)))
-        If Kind <> "flat" Then Assert.True(IsBlue(1, H - 3))
+        ' Two columns in from the ends, where the line's ends are only partly covered.
+        Assert.True(IsBlue(Math.Min(Math.Max(CInt(Top * PtWidth), 2), Image.Width - 3), If(Kind = "flat", H \ 2, 1)), "top")
+        If Not Kind.StartsWith("flat") Then Assert.True(IsBlue(2, H - 3), "bottom")
         ' The next Update keeps the legend.
         Assert.False(Field(Of Boolean)("ForceRedraw"))
         Assert.Equal(Size, Field(Of Size)("LastSize"))
@@ -123,7 +130,7 @@ Public Class ChartTests
                            Invoke("OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, X(ToIndex), 20, 0))
                            Invoke("OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, X(FromIndex), 20, 0))
                        End Sub
-            Dim Selected = Function() Ui.Run(Function() DirectCast(Ui.GetField("lvLog"), ListView).SelectedIndices.Cast(Of Integer).ToArray())
+            Dim Selected = Function() Ui.Run(Function() DirectCast(Ui.GetField("_lvLog"), ListView).SelectedIndices.Cast(Of Integer).ToArray())
 
             Drag(20, 40)
             Assert.Equal({20, 40}, Events.Last())
