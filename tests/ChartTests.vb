@@ -27,9 +27,10 @@ Public Class ChartTests
     End Sub
 
     ''' <summary>
-    ''' Puts the readings (volts) into App.Data and the log, and redraws the chart from scratch.
+    ''' Puts the readings (volts, one a second) into App.Data and, if Log, the log, and redraws
+    ''' the chart from scratch.
     ''' </summary>
-    Private Shared Sub Load(ByVal Values As IEnumerable(Of Double))
+    Private Shared Sub Load(ByVal Values As IEnumerable(Of Double), Optional ByVal Log As Boolean = True)
         Dim C As ChartControl = Chart
         If Field(Of Boolean)("IsInDetail") Then Invoke("ContextCloseDetail_Click", Nothing, EventArgs.Empty)
         Ui.Run(Sub()
@@ -43,7 +44,26 @@ Public Class ChartTests
                    C.ForceRedraw = True
                    C.Update()
                End Sub)
-        Ui.Call("ResetListview")
+        If Log Then Ui.Call("ResetListview")
+    End Sub
+
+    Private Shared Function Near(ByVal C As Color, ByVal R As Integer, ByVal G As Integer, ByVal B As Integer) As Boolean
+        Return Math.Abs(C.R - R) < 48 AndAlso Math.Abs(C.G - G) < 48 AndAlso Math.Abs(C.B - B) < 48
+    End Function
+
+    ''' <summary>
+    ''' The readings 0..10 V as the control shows them: its border, the legend's edge, and in the
+    ''' middle column white above the blue line and the light fill below it.
+    ''' </summary>
+    Private Shared Sub AssertShowsRamp(ByVal Image As Bitmap)
+        Dim Legend = Field(Of Rectangle)("LegendBounds"), Bounds = Field(Of Rectangle)("ChartBounds")
+        Dim X As Integer = Bounds.X + Bounds.Width \ 2
+        Assert.Equal(Ui.Run(Function() Chart.Size), Image.Size)
+        Assert.True(Near(Image.GetPixel(0, 0), 136, 136, 136), "border")
+        Assert.True(Near(Image.GetPixel(Legend.Right - 1, Bounds.Y + 20), 136, 136, 136), "legend")
+        Assert.True(Near(Image.GetPixel(X, Bounds.Y + 10), 255, 255, 255), "above")
+        Assert.True(Enumerable.Range(Bounds.Y, Bounds.Height).Any(Function(y) Near(Image.GetPixel(X, y), 0, 0, 255)), "line")
+        Assert.True(Near(Image.GetPixel(X, Bounds.Bottom - 3), 204, 204, 255), "fill")
     End Sub
 
     <Theory>
@@ -113,6 +133,59 @@ Public Class ChartTests
         ' The next Update keeps the legend.
         Assert.False(Field(Of Boolean)("ForceRedraw"))
         Assert.Equal(Size, Field(Of Size)("LastSize"))
+    End Sub
+
+    <Theory>
+    <InlineData(1, "Png")>
+    <InlineData(2, "Bmp")>
+    <InlineData(3, "Jpeg")>
+    Public Sub ShowsOnScreenAndSavesItsImage(ByVal FilterIndex As Integer, ByVal Format As String)
+        Load(Enumerable.Range(0, 11).Select(Function(i) CDbl(i)), False)
+        Dim C As ChartControl = Chart
+        AssertShowsRamp(Ui.Run(Function()
+                                   C.Refresh()
+                                   Dim R As Rectangle = C.RectangleToScreen(C.ClientRectangle)
+                                   Dim B As New Bitmap(R.Width, R.Height)
+                                   Using g As Graphics = Graphics.FromImage(B)
+                                       g.CopyFromScreen(R.Location, Point.Empty, R.Size)
+                                   End Using
+                                   Return B
+                               End Function))
+
+        ' Mono's save dialog is a form whose "owner" is the SaveFileDialog: pick the type and name.
+        Dim File As String = IO.Path.Combine(IO.Path.GetTempPath(), "chart-" & Guid.NewGuid().ToString("N") & "." & Format.ToLowerInvariant())
+        Ui.OnWindow = Function(f)
+                          Dim Dialog = TryCast(f.GetType.GetField("owner", Flags)?.GetValue(f), FileDialog)
+                          If Dialog Is Nothing Then Return False
+                          Dim Part = Function(Name As String) GetType(FileDialog).GetField(Name, Flags).GetValue(Dialog)
+                          DirectCast(Part("fileTypeComboBox"), ComboBox).SelectedIndex = FilterIndex - 1
+                          DirectCast(Part("fileNameComboBox"), ComboBox).Text = File
+                          DirectCast(Part("openSaveButton"), Button).PerformClick()
+                          Return True
+                      End Function
+        Try
+            Invoke("ContextSaveImage_Click", Nothing, EventArgs.Empty)
+        Finally
+            Ui.OnWindow = Nothing
+        End Try
+        Using Saved As New Bitmap(File)
+            Assert.Equal(GetType(Imaging.ImageFormat).GetProperty(Format).GetValue(Nothing), Saved.RawFormat)
+            AssertShowsRamp(Saved)
+        End Using
+        IO.File.Delete(File)
+    End Sub
+
+    <Theory>
+    <InlineData("ContextShowLastMin_Click", 61)>
+    <InlineData("ContextShowLast10Min_Click", 601)>
+    <InlineData("ContextShowLast30Min_Click", 1801)>
+    <InlineData("ContextShowAll_Click", 2400)>
+    Public Sub TheShowMenuPicksTheLastReadings(ByVal Handler As String, ByVal Count As Integer)
+        Load(Enumerable.Range(0, 2400).Select(Function(i) Math.Sin(i / 100.0R)), False)
+        Invoke("ContextShowLastMin_Click", Nothing, EventArgs.Empty)
+        Invoke(Handler, Nothing, EventArgs.Empty)
+        Assert.Equal(Count, Ui.Run(Function() Field(Of Core.DataStore)("ChartData").Count))
+        Assert.Equal((Field(Of Rectangle)("ChartBounds").Width - 1) / (Count - 1), Field(Of Double)("PtWidth"), 6)
     End Sub
 
     <Fact>

@@ -68,7 +68,9 @@ Partial Friend NotInheritable Class ChartControl
     Friend Sub CreateBackground()
         SyncLock BackLock
             If ControlBackground IsNot Nothing Then ControlBackground.Dispose()
-            ControlBackground = New Bitmap(Width, Height, Imaging.PixelFormat.Format24bppRgb)
+            ' 32 bpp: Mono's libgdiplus paints nothing on screen when a 24 bpp bitmap of exactly the
+            ' control's size is drawn into its double buffer.
+            ControlBackground = New Bitmap(Width, Height, Imaging.PixelFormat.Format32bppRgb)
             Using g As Graphics = Graphics.FromImage(ControlBackground)
                 ' No smoothing, so the 1 px border stays crisp.
                 g.SmoothingMode = Drawing2D.SmoothingMode.None

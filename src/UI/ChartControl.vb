@@ -360,7 +360,9 @@ Friend Partial NotInheritable Class ChartControl
     ''' <remarks></remarks>
     Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
         'First of all, we will copy every bitmap to the control
-        e.Graphics.CompositingMode = CompositingMode.SourceCopy
+        ' Mono's libgdiplus clears everything outside the drawn image when DrawImage runs in
+        ' SourceCopy, so there the opaque bitmaps are drawn in SourceOver.
+        e.Graphics.CompositingMode = If(OS.Runtime = OS.Runtimes.DotNet, CompositingMode.SourceCopy, CompositingMode.SourceOver)
         ' SourceCopy with nearest-neighbour copies the cached bitmaps without blending. The
         ' overlays below switch to SourceOver themselves and switch back.
         e.Graphics.InterpolationMode = Drawing2D.InterpolationMode.NearestNeighbor
