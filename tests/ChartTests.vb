@@ -142,6 +142,7 @@ Public Class ChartTests
     Public Sub ShowsOnScreenAndSavesItsImage(ByVal FilterIndex As Integer, ByVal Format As String)
         Load(Enumerable.Range(0, 11).Select(Function(i) CDbl(i)), False)
         Dim C As ChartControl = Chart
+        Ui.Settle()
         AssertShowsRamp(Ui.Run(Function()
                                    C.Refresh()
                                    Dim R As Rectangle = C.RectangleToScreen(C.ClientRectangle)
