@@ -3,7 +3,8 @@ Imports TelviZa
 Imports TelviZa.UI
 
 ''' <summary>
-''' The chart beside the log, as MainForm holds it: legend, Y mapping, drawing and the detail view.
+''' The chart beside the log, as MainForm holds it: legend, Y mapping, the drawing on screen and in
+''' saved images, the Show menu and the detail view.
 ''' MainForm declares Chart and lvLog WithEvents, so their fields are _Chart and _lvLog.
 ''' </summary>
 Public Class ChartTests
