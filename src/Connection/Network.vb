@@ -110,7 +110,7 @@ Friend NotInheritable Class Network : Inherits ConnectionBase
                     First = False
                 Loop
             End Using
-        Catch ex As Exception : Console.Error.WriteLine("NETDBG " & ex.ToString())
+        Catch ex As Exception
             ' The server closed the link, or what came is no packet. If Disconnect closed it, this
             ' is no news.
             If Interlocked.CompareExchange(Of TcpClient)(Me.Client, Nothing, Client) Is Client Then
