@@ -34,6 +34,26 @@ Public Class NetworkTests
         Ui.Settle()
     End Sub
 
+    ''' <summary>
+    ''' Stops a server as the main form does: Server.Dispose ends with a SocketException under Mono
+    ''' (it shuts down the listener's fresh socket), which the form ignores.
+    ''' </summary>
+    Private Shared Sub [Stop](ByVal Server As TelviZa.Network.Server)
+        Try
+            Server.Dispose()
+        Catch ex As SocketException
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The count of windows seen, once the start's argument error is among them.
+    ''' </summary>
+    Private Shared Function Mark() As Integer
+        Dim Unknown As String = String.Format(App.ICul, App.L("MainForm.Error.UnknownArgument"), Environment.GetCommandLineArgs()(1))
+        Ui.WaitFor(Function() Ui.SeenSince(0).Any(Function(s) s.Contains(Unknown)))
+        Return Ui.Mark()
+    End Function
+
     <Fact>
     Public Sub APacketWithFrameAndDataReadsBackAsWritten()
         Dim Sent As New Packet With {.Version = 1, .SequenceNr = 7, .ContainsFrame = True, .ContainsData = True, .Frame = Frame(-1.5), .Data = Store(3)}
@@ -91,12 +111,12 @@ Public Class NetworkTests
                        App.LastFrame = Frame(76) : Server.SendUpdate()
                    End Sub)
             Assert.True(Ui.WaitFor(Function() Events.Contains("Data 76")), String.Join(", ", Events))
-            Server.Dispose()
+            [Stop](Server)
             Assert.True(Ui.WaitFor(Function() Events.Contains("Disconnected")), String.Join(", ", Events))
             Assert.Equal({"Connected", "Data 75", "Store", "Data 76", "Disconnected"}, Events)
             Assert.False(Client.IsConnected)
         Finally
-            Client.Dispose() : Server.Dispose()
+            Client.Dispose() : [Stop](Server)
         End Try
     End Sub
 
@@ -132,11 +152,11 @@ Public Class NetworkTests
             Assert.True(Ui.WaitFor(Function() Ui.Run(Function() App.Data IsNot Served AndAlso App.Data.Count = 5 AndAlso Ui.MainForm.Text.EndsWith(" Virtual Meter")), 30), Ui.Run(Function() Ui.MainForm.Text))
             Assert.IsType(Of Connection.Network)(App.Connection)
 
-            Server.Dispose()
+            [Stop](Server)
             Assert.True(Ui.WaitFor(Function() Ui.Run(Function() App.Connection Is Nothing AndAlso Ui.MainForm.Text.EndsWith(App.L("MainForm.NotConnected")))))
         Finally
             Ui.OnWindow = Nothing
-            Server.Dispose() : Disconnect()
+            [Stop](Server) : Disconnect()
         End Try
     End Sub
 
@@ -146,7 +166,7 @@ Public Class NetworkTests
     ''' </summary>
     <Fact>
     Public Sub AServerWithAnEmptyLogDoesNotBreakTheClient()
-        Dim Mark As Integer = Ui.Mark()
+        Dim Mark As Integer = NetworkTests.Mark()
         Ui.Run(Sub()
                    App.Data = New Core.DataStore : App.LastFrame = Nothing : App.LastUnit = "V"
                End Sub)
@@ -163,7 +183,7 @@ Public Class NetworkTests
             Assert.True(Ui.Run(Function() App.Connection IsNot Nothing AndAlso App.Connection.IsConnected))
             Assert.Empty(Ui.SeenSince(Mark))
         Finally
-            Server.Dispose() : Disconnect()
+            [Stop](Server) : Disconnect()
         End Try
     End Sub
 
@@ -174,7 +194,7 @@ Public Class NetworkTests
     Public Sub ASkippedSequenceNumberShowsThePacketLoss()
         Dim Listener As New TcpListener(IPAddress.Loopback, 0)
         Listener.Start()
-        Dim Mark As Integer = Ui.Mark()
+        Dim Mark As Integer = NetworkTests.Mark()
         Try
             Ui.Call("ConnectNetwork", "127.0.0.1:" & DirectCast(Listener.LocalEndpoint, IPEndPoint).Port.ToString(App.ICul))
             Using Peer As TcpClient = Listener.AcceptTcpClient()
