@@ -49,6 +49,7 @@ Public Class NetworkTests
     ''' The count of windows seen, once the start's argument error is among them.
     ''' </summary>
     Private Shared Function Mark() As Integer
+        Dim Form As Form = Ui.MainForm
         Dim Unknown As String = String.Format(App.ICul, App.L("MainForm.Error.UnknownArgument"), Environment.GetCommandLineArgs()(1))
         Ui.WaitFor(Function() Ui.SeenSince(0).Any(Function(s) s.Contains(Unknown)))
         Return Ui.Mark()
@@ -71,7 +72,7 @@ Public Class NetworkTests
     End Sub
 
     ''' <summary>
-    ''' The client gets the server's last reading and whole log (with progress), then each new
+    ''' The client gets the server's whole log (with progress), then each new
     ''' reading, on the owner's thread, and hears when the server stops.
     ''' </summary>
     <Fact>
@@ -113,7 +114,7 @@ Public Class NetworkTests
             Assert.True(Ui.WaitFor(Function() Events.Contains("Data 76")), String.Join(", ", Events))
             [Stop](Server)
             Assert.True(Ui.WaitFor(Function() Events.Contains("Disconnected")), String.Join(", ", Events))
-            Assert.Equal({"Connected", "Data 75", "Store", "Data 76", "Disconnected"}, Events)
+            Assert.Equal({"Connected", "Store", "Data 76", "Disconnected"}, Events)
             Assert.False(Client.IsConnected)
         Finally
             Client.Dispose() : [Stop](Server)
@@ -134,14 +135,15 @@ Public Class NetworkTests
         Dim Served As Core.DataStore = App.Data
         Dim Server As New TelviZa.Network.Server("127.0.0.1", 0)
         Ui.OnWindow = Function(F)
-                          Dialog = TryCast(F, TelviZa.UI.ConnectServerDialog)
-                          Return Dialog IsNot Nothing
+                          If Not TypeOf F Is TelviZa.UI.ConnectServerDialog Then Return False
+                          Dialog = DirectCast(F, TelviZa.UI.ConnectServerDialog)
+                          Return True
                       End Function
         Try
             Dim Click As Reflection.MethodInfo = Ui.MainForm.GetType.GetMethod("MenuConnectionConnectServer_Click", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
             Ui.Run(Sub() Ui.MainForm.BeginInvoke(New Action(Sub() Click.Invoke(Ui.MainForm, {Nothing, EventArgs.Empty}))))
             Assert.True(Ui.WaitFor(Function() Dialog IsNot Nothing, 20))
-            Dim List As ListView = DirectCast(GetType(TelviZa.UI.ConnectServerDialog).GetField("lvAD", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(Dialog), ListView)
+            Dim List As ListView = DirectCast(GetType(TelviZa.UI.ConnectServerDialog).GetProperty("lvAD", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(Dialog), ListView)
             Dim Entry As String = String.Format(App.ICul, "{0} (127.0.0.1:{1}) - {2}", Environment.MachineName, Port(Server), App.Device.Model)
             Assert.True(Ui.WaitFor(Function() Dialog.Invoke(Function() List.Items.Cast(Of ListViewItem).Any(Function(i) i.Text = Entry))), Entry)
 
@@ -149,7 +151,7 @@ Public Class NetworkTests
                               List.Items.Cast(Of ListViewItem).First(Function(i) i.Text = Entry).Selected = True
                               Dialog.AcceptButton.PerformClick()
                           End Sub)
-            Assert.True(Ui.WaitFor(Function() Ui.Run(Function() App.Data IsNot Served AndAlso App.Data.Count = 5 AndAlso Ui.MainForm.Text.EndsWith(" Virtual Meter")), 30), Ui.Run(Function() Ui.MainForm.Text))
+            Assert.True(Ui.WaitFor(Function() Ui.Run(Function() App.Data IsNot Served AndAlso App.Data.Count = 5 AndAlso Ui.MainForm.Text.EndsWith(" Virtual Meter")), 30), Ui.Run(Function() Ui.MainForm.Text & App.Data.Count & (App.Data Is Served)) & String.Join(vbLf, Ui.SeenSince(0)))
             Assert.IsType(Of Connection.Network)(App.Connection)
 
             [Stop](Server)

@@ -9,9 +9,8 @@ Namespace Connection
 ''' <remarks>
 ''' The server first sends one packet with its whole log and its last reading, then a packet with
 ''' each new reading; every packet is numbered one higher than the one before. A background thread
-''' reads packet after packet: the reading goes on as DataRecieved (Connected comes with the first
-''' packet), a log that holds entries as StoreRecieved after it, a gap in the numbers as
-''' PacketLost. While a log arrives, ProgressChanged tells how far it is. When the server goes away
+''' reads packet after packet: Connected comes with the first, a log that holds entries goes on as
+''' StoreRecieved, a reading as DataRecieved, a gap in the numbers as PacketLost. While a log arrives, ProgressChanged tells how far it is. When the server goes away
 ''' or sends something that is no packet, Disconnected follows.
 ''' </remarks>
 <System.Runtime.InteropServices.ComVisible(False)>
@@ -97,16 +96,18 @@ Friend NotInheritable Class Network : Inherits ConnectionBase
                     If Not First AndAlso Packet.SequenceNr > NextNr Then OnPacketLost(Packet.SequenceNr - NextNr)
                     NextNr = Packet.SequenceNr + 1
 
-                    ' The reading goes first: the log that follows already holds it, and replaces
-                    ' what the reading added to the log before.
-                    If Packet.ContainsFrame Then
-                        LastModel = Packet.Frame.Model
+                    If Packet.ContainsFrame Then LastModel = Packet.Frame.Model
+                    If Packet.ContainsData AndAlso Packet.Data.Count > 0 Then
+                        ' The log ends with the server's last reading already; handed on as well,
+                        ' it would be logged twice. An empty log is not handed on at all: the main
+                        ' form reads its last entry.
+                        If First Then OnConnected()
+                        OnStoreRecieved(Packet.Data)
+                    ElseIf Packet.ContainsFrame Then
                         OnDataRecieved(Packet.Frame)
                     ElseIf First Then
                         OnConnected()
                     End If
-                    ' An empty log is not handed on: the main form reads the last entry.
-                    If Packet.ContainsData AndAlso Packet.Data.Count > 0 Then OnStoreRecieved(Packet.Data)
                     First = False
                 Loop
             End Using
