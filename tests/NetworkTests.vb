@@ -27,11 +27,17 @@ Public Class NetworkTests
     End Function
 
     ''' <summary>
-    ''' Ends whatever the main form is connected to.
+    ''' Ends whatever the main form is connected to and puts back the start's log and LCD.
     ''' </summary>
     Private Shared Sub Disconnect()
         Ui.Call("DisconnectDevice")
         Ui.Settle()
+        Ui.Run(Sub()
+                   App.Data = New Core.DataStore : App.LastFrame = Nothing : App.LastUnit = Nothing
+               End Sub)
+        Ui.Call("CheckLCD", "TelviZa.UI.LCD.Dummy")
+        Ui.Call("ResetListview")
+        Ui.SetField("UnsavedData", False)
     End Sub
 
     ''' <summary>
@@ -117,7 +123,7 @@ Public Class NetworkTests
             Assert.Equal({"Connected", "Store", "Data 76", "Disconnected"}, Events)
             Assert.False(Client.IsConnected)
         Finally
-            Client.Dispose() : [Stop](Server)
+            Client.Dispose() : [Stop](Server) : Disconnect()
         End Try
     End Sub
 
