@@ -9,12 +9,12 @@ Namespace Network
 ''' </summary>
 ''' <remarks>
 ''' Only an instance with a RequestReceived handler listens on the port; it starts when the first
-''' handler is attached (WithEvents attaches after construction). It shares the port with other
-''' listeners, so several copies on one machine can serve. A search is sent from a socket of the
-''' searching instance's own: to 127.0.0.1 (a copy on this machine, even where broadcasts can't go)
-''' and to the broadcast address; the answers come back to that socket. An answer that arrives
-''' again by the other way is raised only once per search. Both events are raised on a background
-''' thread.
+''' handler is attached (WithEvents attaches after construction). The port is shared, so a second
+''' serving copy on the machine can still start; a search to 127.0.0.1 reaches only one of them, a
+''' broadcast all. A search is sent from a socket of the searching instance's own: to 127.0.0.1 (a
+''' copy on this machine, even where broadcasts can't go) and to the broadcast address; the answers
+''' come back to that socket. An answer that arrives again by the other way is raised only once per
+''' search. Both events are raised on a background thread.
 ''' </remarks>
 <System.Runtime.InteropServices.ComVisible(False)>
 Friend NotInheritable Class AutoDiscovery
