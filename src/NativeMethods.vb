@@ -2,7 +2,8 @@ Imports System.Runtime.InteropServices
 
 ''' <summary>
 ''' Calls into user32 and kernel32. Those exist only under Windows; the calls that MainForm makes on
-''' every run (scroll position, standby) have a managed path under Mono.
+''' every run (scroll position, standby) have a managed path under Mono. The serial calls exist only
+''' under Mono.
 ''' </summary>
 Friend NotInheritable Class NativeMethods
 
@@ -31,6 +32,27 @@ Friend NotInheritable Class NativeMethods
 
     <DllImport("kernel32.dll", EntryPoint:="SetThreadExecutionState")>
     Private Shared Function NativeSetThreadExecutionState(ByVal esFlags As NativeTypes.Execution_State) As NativeTypes.Execution_State
+    End Function
+
+    ' Mono's serial helper, the calls its own SerialPort makes (Mono only).
+    <DllImport("MonoPosixHelper", SetLastError:=True)>
+    Friend Shared Function open_serial(ByVal PortName As String) As Integer
+    End Function
+
+    <DllImport("MonoPosixHelper", SetLastError:=True)>
+    Friend Shared Function set_attributes(ByVal Fd As Integer, ByVal BaudRate As Integer, ByVal Parity As IO.Ports.Parity, ByVal DataBits As Integer, ByVal StopBits As IO.Ports.StopBits, ByVal Handshake As IO.Ports.Handshake) As Boolean
+    End Function
+
+    <DllImport("MonoPosixHelper", SetLastError:=True)>
+    Friend Shared Function poll_serial(ByVal Fd As Integer, ByRef [Error] As Integer, ByVal Timeout As Integer) As Integer
+    End Function
+
+    <DllImport("MonoPosixHelper", SetLastError:=True)>
+    Friend Shared Function read_serial(ByVal Fd As Integer, ByVal Buffer As Byte(), ByVal Offset As Integer, ByVal Count As Integer) As Integer
+    End Function
+
+    <DllImport("MonoPosixHelper", SetLastError:=True)>
+    Friend Shared Function close_serial(ByVal Fd As Integer) As Integer
     End Function
 
     ''' <summary>

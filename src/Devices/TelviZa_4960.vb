@@ -16,8 +16,9 @@ Namespace Devices
 '''  14     checksum  the sum of bytes 0..13, modulo 256
 '''  15     &amp;H55     end
 ''' The shown value is counts / 10 ^ decimals; the value in the base unit is that times the
-''' prefix's factor. Serial: 9600 baud, no parity, 8 data bits, 1 stop bit; UDP: one frame a
-''' datagram to the meter's port 4960; USB HID: the frame in input reports.
+''' prefix's factor. Serial: 9600 baud, no parity, 8 data bits, 1 stop bit; UDP: the meter
+''' listens on port 4960 and sends one frame a datagram to whoever last sent it a datagram; USB HID:
+''' the frame after the report ID of each input report.
 ''' </remarks>
 <System.Runtime.InteropServices.ComVisible(False)>
 Friend NotInheritable Class TelviZa_4960 : Inherits Device
