@@ -20,6 +20,7 @@ Public NotInheritable Class Meter
     Private Frames As Byte()() = {}
     Private NextFrame As Integer
     Private BadNext As Boolean
+    Private LastSent As Byte() = Frame("0", "V", False)
     Private Ticker As Timer
 
     ''' <summary>
@@ -33,8 +34,8 @@ Public NotInheritable Class Meter
     End Sub
 
     ''' <summary>
-    ''' Sends Readings from now on; the single word "bad" instead sends one frame with a wrong
-    ''' checksum next.
+    ''' Sends Readings from now on, none at all when it is empty; the single word "bad" instead
+    ''' sends the last frame once more, with a wrong checksum.
     ''' </summary>
     Public Sub SetReadings(ByVal Readings As IEnumerable(Of String))
         Dim Words As List(Of String) = Readings.ToList()
@@ -78,10 +79,14 @@ Public NotInheritable Class Meter
     Private Sub Tick(ByVal State As Object)
         Dim F As Byte()
         SyncLock Me
-            If Frames.Length = 0 Then Return
-            F = DirectCast(Frames(NextFrame).Clone(), Byte())
-            NextFrame = (NextFrame + 1) Mod Frames.Length
-            If BadNext Then F(14) = CByte(F(14) Xor &HFF) : BadNext = False
+            If BadNext Then
+                F = DirectCast(LastSent.Clone(), Byte())
+                F(14) = CByte(F(14) Xor &HFF) : BadNext = False
+            Else
+                If Frames.Length = 0 Then Return
+                F = Frames(NextFrame) : LastSent = F
+                NextFrame = (NextFrame + 1) Mod Frames.Length
+            End If
         End SyncLock
         Try
             Send(F)

@@ -154,8 +154,8 @@ Public Class ConnectionTests
     End Sub
 
     ''' <summary>
-    ''' The stand-in stops: the no-data warning; it sends a frame with a wrong checksum: the
-    ''' unknown-data dialog with the frame's bytes, and that frame is not logged.
+    ''' The stand-in falls silent and then sends a frame with a wrong checksum: the unknown-data
+    ''' dialog with the frame's bytes, that frame is not logged, and the no-data warning follows.
     ''' </summary>
     <Fact>
     Public Sub SilenceShowsNoDataAndABadFrameTheUnknownDataDialog()
@@ -172,12 +172,13 @@ Public Class ConnectionTests
         Try
             Ui.Call("ConnectDevice", "UDP://127.0.0.1:" & Port.ToString(App.ICul))
             Logged(1)
+            ' Silence first: no reading is drawn while the dialog opens on its own thread.
+            Meter.SetReadings({})
             Meter.SetReadings({"bad"})
             Assert.True(Ui.WaitFor(Function() Details IsNot Nothing))
             Assert.Contains(BitConverter.ToString(Stubs.Meter.Frame("1.5", "V", False)).Substring(0, 41), Details)
             Assert.Contains("Device: TelviZa 4960", Details)
             Dim Count As Integer = Ui.Run(Function() App.Data.Count)
-            Meter.Dispose()
             Dim Warning As Label = DirectCast(Ui.GetField("lblWarning1"), Label)
             Assert.True(Ui.WaitFor(Function() Ui.Run(Function() Warning.Visible AndAlso Warning.Text = App.L("MainForm.Warning.NoData.Header"))))
             Assert.Equal("-.---", Ui.Run(Function() DirectCast(Ui.GetField("lblActual"), Label).Text))

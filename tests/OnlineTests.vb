@@ -89,6 +89,8 @@ Public Class OnlineTests
             Sub() Ui.MainForm.BeginInvoke(New Action(Sub() Application.OnThreadException(Fault))),
             "what I did", Expected)
         Stays(Dialog, Not Reachable)
+        ' Mono ends the program on a fault that comes while one is handled: wait until this one is.
+        Assert.True(Ui.WaitFor(Function() Dialog.IsDisposed))
         If Not Reachable Then Return
         Dim Got As ReportServer.Report = Reports().Single()
         Assert.Equal("http://reports.example/BugReport.ashx", Got.Url)

@@ -39,6 +39,9 @@ Public Class StartTests
                    Logo.Invalidate()
                End Sub)
         Assert.True(Ui.WaitFor(Function() Ui.SeenSince(Mark).Any(Function(s) s.StartsWith("ErrorDialog|"))), String.Join(vbLf, Ui.SeenSince(Mark)))
+        ' Mono ends the program on a fault that comes while one is handled: wait until this one is.
+        Assert.True(Ui.WaitFor(Function() Ui.Run(Function() Not Application.OpenForms.OfType(Of TelviZa.UI.ErrorDialog).Any())))
+        Ui.Settle()
         Assert.True(Ui.Run(Function() Form.Visible))
     End Sub
 
