@@ -255,6 +255,27 @@ Public Class RecordingTests : Implements IDisposable
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The log follows the newest reading while its end is in view, stays where the user scrolled
+    ''' up to, and the context menu's Auto scroll brings the end back.
+    ''' </summary>
+    <Fact>
+    Public Sub TheLogFollowsTheNewestReadingUntilScrolledUp()
+        Fresh()
+        Dim Log As ListView = DirectCast(Ui.GetField("_lvLog"), ListView)
+        Dim LastInView As Func(Of Boolean) = Function() Ui.Run(Function() Log.ClientRectangle.IntersectsWith(Log.Items(Log.Items.Count - 1).Bounds))
+        Feed(Enumerable.Range(1, 60).Select(Function(i) i / 10).ToArray())
+        Assert.True(LastInView())
+        Ui.Run(Sub() Log.EnsureVisible(0))
+        Feed(7.0)
+        Assert.Equal(0, Ui.Run(Function() Log.TopItem.Index))
+        Assert.False(LastInView())
+        Ui.Call("LogContextAutoScroll_Click", Nothing, EventArgs.Empty)
+        Assert.True(LastInView())
+        Feed(7.1)
+        Assert.True(LastInView())
+    End Sub
+
     <Fact>
     Public Sub AutoSaveWritesItsDesktopFileWhenSwitchedOff()
         Fresh()

@@ -1288,8 +1288,9 @@ Partial Friend NotInheritable Class MainForm
 		' add, so it starts at 0. The time is when the row is shown, not a time taken from the
 		' frame.
 		lvLog.Items.Add(New ListViewItem(New String() {"", lvLog.Items.Count.ToString(App.SCul), Date.Now.ToString(App.SCul), If(Double.IsInfinity(Frame.Primary.Value), "∞", Frame.Primary.Value.ToString(App.SCul)), Frame.Primary.Range & Frame.Primary.Unit, If(Double.IsInfinity(Frame.Secondary.Value), "∞", Frame.Secondary.Value.ToString(App.SCul)), Frame.Secondary.Range & Frame.Secondary.Unit}))
-		If scrl Then lvLog.EnsureVisible(lvLog.Items.Count - 1)
 		lvLog.EndUpdate()
+		' Mono's ListView scrolls only outside BeginUpdate.
+		If scrl Then lvLog.EnsureVisible(lvLog.Items.Count - 1)
 		' The columns are widened once, when secondary data first appears. HadSecondary is reset
 		' by File/New.
 		If Not HadSecondary AndAlso App.Data.ContainsSecondary Then lvLog_Resize(Me, EventArgs.Empty) : HadSecondary = True
@@ -1351,8 +1352,8 @@ Partial Friend NotInheritable Class MainForm
 			If Percent <> LastPercent Then UpdateWarnRegion(WarnState.Processing, Percent) : LastPercent = Percent
 		Next
 		lvLog.Items.AddRange(Rows.ToArray())
-		lvLog.EnsureVisible(lvLog.Items.Count - 1)
-		lvLog.EndUpdate() : HideNoData = False
+		lvLog.EndUpdate()
+		lvLog.EnsureVisible(lvLog.Items.Count - 1) : HideNoData = False
 		If App.Connection Is Nothing Then
 			UpdateWarnRegion(WarnState.NotConnected, 0)
 		Else : UpdateWarnRegion(WarnState.NoWarn, 0)
