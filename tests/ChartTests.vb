@@ -205,11 +205,14 @@ Public Class ChartTests
                            Invoke("OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, X(ToIndex), 20, 0))
                            Invoke("OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, X(FromIndex), 20, 0))
                        End Sub
-            Dim Selected = Function() Ui.Run(Function() DirectCast(Ui.GetField("_lvLog"), ListView).SelectedIndices.Cast(Of Integer).ToArray())
+            Dim Log As ListView = DirectCast(Ui.GetField("_lvLog"), ListView)
+            Dim Selected = Function() Ui.Run(Function() Log.SelectedIndices.Cast(Of Integer).ToArray())
+            Dim InView = Function(i As Integer) Ui.Run(Function() Log.ClientRectangle.IntersectsWith(Log.Items(i).Bounds))
 
             Drag(20, 40)
             Assert.Equal({20, 40}, Events.Last())
             Assert.Equal(Enumerable.Range(20, 21), Selected())
+            Assert.True(InView(40))
             Assert.Equal(21, Ui.Run(Function() Field(Of Core.DataStore)("ChartData").Count))
             ' A zoom inside the zoom reports rows of the whole log.
             Drag(5, 10)
@@ -219,6 +222,7 @@ Public Class ChartTests
             Invoke("ContextCloseDetail_Click", Nothing, EventArgs.Empty)
             Assert.Equal({-1, -1}, Events.Last())
             Assert.Empty(Selected())
+            Assert.True(InView(100))
             Assert.False(Field(Of Boolean)("IsInDetail"))
             Assert.Equal(101, Ui.Run(Function() Field(Of Core.DataStore)("ChartData").Count))
         Finally

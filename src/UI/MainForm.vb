@@ -462,9 +462,9 @@ Partial Friend NotInheritable Class MainForm
 			For i As Integer = Math.Max(0, e.StartIndex) To Math.Min(e.EndIndex, lvLog.Items.Count - 1)
 				lvLog.SelectedIndices.Add(i)
 			Next
+			lvLog.EndUpdate()
 			lvLog.EnsureVisible(0)
 			lvLog.EnsureVisible(Math.Min(e.EndIndex, lvLog.Items.Count - 1))
-			lvLog.EndUpdate()
 		End If
 	End Sub
 
@@ -1289,7 +1289,8 @@ Partial Friend NotInheritable Class MainForm
 		' frame.
 		lvLog.Items.Add(New ListViewItem(New String() {"", lvLog.Items.Count.ToString(App.SCul), Date.Now.ToString(App.SCul), If(Double.IsInfinity(Frame.Primary.Value), "∞", Frame.Primary.Value.ToString(App.SCul)), Frame.Primary.Range & Frame.Primary.Unit, If(Double.IsInfinity(Frame.Secondary.Value), "∞", Frame.Secondary.Value.ToString(App.SCul)), Frame.Secondary.Range & Frame.Secondary.Unit}))
 		lvLog.EndUpdate()
-		' Mono's ListView scrolls only outside BeginUpdate.
+		' Mono's ListView scrolls only outside BeginUpdate, so this and the detail view's scrolling
+		' follow EndUpdate.
 		If scrl Then lvLog.EnsureVisible(lvLog.Items.Count - 1)
 		' The columns are widened once, when secondary data first appears. HadSecondary is reset
 		' by File/New.
