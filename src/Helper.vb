@@ -25,7 +25,7 @@ Friend Module Helper
     Friend ReadOnly ItalicFont As New Font(DefaultFont, FontStyle.Italic)
     Friend ReadOnly FixedFont As New Font(FontFamily.GenericMonospace, 12.0F, FontStyle.Bold)
     Friend ReadOnly SmallFixedFont As New Font(FontFamily.GenericMonospace, 8.25F)
-    Friend ReadOnly HelveticaBlack As FontFamily = FindFamily("Helvetica Black", "Helvetica", "Arial Black", "Arial")
+    Friend ReadOnly HelveticaBlack As FontFamily = If(FindFamily("Helvetica Black", "Helvetica", "Arial Black", "Arial"), FontFamily.GenericSansSerif)
     Friend ReadOnly DefaultIcon As Icon = New Icon(GetType(Helper).Assembly.GetManifestResourceStream(NS & ".App.ico"))
 
     Private Function ScreenDpi(ByVal Horizontal As Boolean) As Single
@@ -38,7 +38,10 @@ Friend Module Helper
         End Try
     End Function
 
-    Private Function FindFamily(ByVal ParamArray Names As String()) As FontFamily
+    ''' <summary>
+    ''' The first of Names that is installed; Nothing when none is.
+    ''' </summary>
+    Friend Function FindFamily(ByVal ParamArray Names As String()) As FontFamily
         Using Fonts As New InstalledFontCollection
             For Each Name As String In Names
                 For Each Family As FontFamily In Fonts.Families
@@ -46,7 +49,7 @@ Friend Module Helper
                 Next
             Next
         End Using
-        Return FontFamily.GenericSansSerif
+        Return Nothing
     End Function
 
     ''' <summary>

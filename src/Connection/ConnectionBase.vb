@@ -82,7 +82,7 @@ Friend MustInherit Class ConnectionBase
     Private Sub Watchdog_Elapsed(ByVal State As Object)
         If Watchdog Is Nothing OrElse NoDataRaised Then Return
         NoDataRaised = True
-        Post(Sub() RaiseEvent NoDataReceived(Me, EventArgs.Empty))
+        OnNoDataReceived()
     End Sub
 
     ''' <summary>

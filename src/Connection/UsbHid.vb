@@ -8,7 +8,6 @@ Friend NotInheritable Class UsbHid : Inherits ConnectionBase
 
     Private WithEvents Device As USB.HidDevice
     Private FrameType As Type
-    Private FrameLength As Integer
 
     Friend Sub New(ByVal Owner As Control)
         MyBase.New(Owner)
@@ -16,7 +15,6 @@ Friend NotInheritable Class UsbHid : Inherits ConnectionBase
 
     Friend Overrides Sub Connect(ByVal Settings As String)
         FrameType = App.Device.GetType
-        FrameLength = Devices.TelviZa_4960.FrameLength
         Device = New USB.HidDevice(App.Device.Chipset)
         StartWatchdog()
         Device.Start()
@@ -39,7 +37,7 @@ Friend NotInheritable Class UsbHid : Inherits ConnectionBase
     End Property
 
     Private Sub Device_InputReceived(ByVal sender As Object, ByVal e As USB.DataEventArgs) Handles Device.InputReceived
-        Dim Data As Devices.Device = CreateFrame(FrameType, e.Data.Take(FrameLength).ToArray())
+        Dim Data As Devices.Device = CreateFrame(FrameType, e.Data.Take(Devices.TelviZa_4960.FrameLength).ToArray())
         If Data IsNot Nothing Then OnDataRecieved(Data)
     End Sub
 

@@ -1,5 +1,3 @@
-Imports System.Drawing.Text
-
 Namespace UI.LCD
 Partial Friend Class LcdBase
 
@@ -15,7 +13,7 @@ Partial Friend Class LcdBase
     ''' set, so DrawLCD draws the text with its dot unchanged.
     ''' </summary>
     Shared Sub New()
-        Dim Family As FontFamily = FindLcdFamily()
+        Dim Family As FontFamily = Helper.FindFamily(LcdFontNames)
         Fallback = Family Is Nothing
         If Fallback Then Family = FontFamily.GenericMonospace
 
@@ -38,17 +36,6 @@ Partial Friend Class LcdBase
         symCont = LoadIcon("Continuity")
         symDiode = LoadIcon("Diode")
     End Sub
-
-    Private Shared Function FindLcdFamily() As FontFamily
-        Using Fonts As New InstalledFontCollection
-            For Each Name As String In LcdFontNames
-                For Each Family As FontFamily In Fonts.Families
-                    If Family.Name.Equals(Name, StringComparison.OrdinalIgnoreCase) Then Return Family
-                Next
-            Next
-        End Using
-        Return Nothing
-    End Function
 
     ''' <summary>
     ''' The icon embedded as NS + "." + Name + ".ico".
