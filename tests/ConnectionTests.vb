@@ -154,41 +154,49 @@ Public Class ConnectionTests
     End Sub
 
     ''' <summary>
-    ''' The stand-in falls silent and then sends a frame with a wrong checksum: the unknown-data
-    ''' dialog with the frame's bytes, that frame is not logged, and the no-data warning follows.
+    ''' A frame with a wrong checksum while readings flow: the unknown-data dialog with the frame's
+    ''' bytes, readings go on into the log while it is open, OK closes it and recording goes on;
+    ''' then the stand-in falls silent and the no-data warning follows.
     ''' </summary>
     <Fact>
-    Public Sub SilenceShowsNoDataAndABadFrameTheUnknownDataDialog()
+    Public Sub ABadFrameOpensTheUnknownDataDialogWhileReadingsFlowAndSilenceShowsNoData()
         Dim Port As Integer = FreeUdpPort()
         UseDevice(New TelviZa_4960(New Byte() {}))
         Dim Meter As Meter = UdpMeter.Start(Port, {"1.5", "V"})
         Dim Details As String = Nothing
+        Dim Dialog As Form = Nothing
         Ui.OnWindow = Function(F)
                           If Not TypeOf F Is TelviZa.UI.UnknownDataDialog Then Return False
                           Details = DirectCast(F.GetType.GetField("txtDetails", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(F), TextBox).Text
-                          F.Close()
+                          Dialog = F
                           Return True
                       End Function
         Try
             Ui.Call("ConnectDevice", "UDP://127.0.0.1:" & Port.ToString(App.ICul))
             Logged(1)
-            ' Silence first: no reading is drawn while the dialog opens on its own thread.
-            Meter.SetReadings({})
             Meter.SetReadings({"bad"})
             Assert.True(Ui.WaitFor(Function() Details IsNot Nothing))
             Assert.Contains(BitConverter.ToString(Stubs.Meter.Frame("1.5", "V", False)).Substring(0, 41), Details)
             Assert.Contains("Device: TelviZa 4960", Details)
-            Dim Count As Integer = Ui.Run(Function() App.Data.Count)
+            ' The log scrolls while the dialog is open; read off this thread, as a frozen main
+            ' thread would not answer.
+            Dim Target As Integer = App.Data.Count + 30
+            Assert.True(Ui.WaitFor(Function() App.Data.Count >= Target, 20), "the log stood still at " & App.Data.Count)
+            Assert.True(Dialog.Visible)
+            Dialog.Invoke(Sub() DirectCast(GetType(TelviZa.UI.DialogBase).GetField("_btnOk", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(Dialog), Button).PerformClick())
+            Assert.True(Ui.WaitFor(Function() Dialog.IsDisposed))
+            Logged(Ui.Run(Function() App.Data.Count) + 1)
+            Meter.SetReadings({})
             Dim Warning As Label = DirectCast(Ui.GetField("lblWarning1"), Label)
             Assert.True(Ui.WaitFor(Function() Ui.Run(Function() Warning.Visible AndAlso Warning.Text = App.L("MainForm.Warning.NoData.Header"))))
             Assert.Equal("-.---", Ui.Run(Function() DirectCast(Ui.GetField("lblActual"), Label).Text))
             Assert.NotNull(App.Connection)
-            Assert.Equal(Count, Ui.Run(Function() App.Data.Count))
             Assert.DoesNotContain(Ui.Run(Function() App.Data.Items), Function(i) i.Value <> 1.5)
         Finally
             Ui.OnWindow = Nothing
+            If Dialog IsNot Nothing AndAlso Not Dialog.IsDisposed Then Dialog.BeginInvoke(Sub() Dialog.Close())
             Meter.Dispose()
-            Disconnect()
+            If Ui.MainForm.BeginInvoke(New Action(Sub() Return)).AsyncWaitHandle.WaitOne(5000) Then Disconnect()
         End Try
     End Sub
 

@@ -118,6 +118,32 @@ Public Class DeviceTests
     End Sub
 
     ''' <summary>
+    ''' Reopened with the Virtual Meter current, the dialog selects only it, and OK untouched
+    ''' keeps it.
+    ''' </summary>
+    <Fact>
+    Public Sub TheDeviceDialogReopenedSelectsTheCurrentDeviceAndOkKeepsIt()
+        Dim Selected As List(Of String) = Nothing
+        Ui.OnWindow = Function(W As Form)
+                          If W.GetType.Name <> "DeviceDialog" Then Return False
+                          Dim Lv As ListView = DirectCast(W.GetType.GetField("_lvSelector", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(W), ListView)
+                          Selected = Lv.Items.Cast(Of ListViewItem).Where(Function(i) i.Selected).Select(Function(i) i.Text).ToList()
+                          DirectCast(GetType(TelviZa.UI.DialogBase).GetField("_btnOk", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(W), Button).PerformClick()
+                          Return True
+                      End Function
+        Try
+            Ui.Run(Sub() App.Device = New Virtual_Meter(New Byte() {}))
+            Ui.Call("MenuConnectionDevice_Click", Ui.MainForm, EventArgs.Empty)
+            Assert.IsType(Of Virtual_Meter)(App.Device)
+            Assert.Equal({"Virtual Meter"}, Selected)
+        Finally
+            Ui.OnWindow = Nothing
+            Ui.Run(Sub() App.Device = New TelviZa_4960(New Byte() {}))
+            Ui.Call("CheckLCD", "TelviZa.UI.LCD.Dummy")
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' The LCD draws a reading, an overload and no data (grayed) each differently.
     ''' </summary>
     <Fact>

@@ -102,14 +102,19 @@ Friend MustInherit Class ConnectionBase
 
     ''' <summary>
     ''' Builds a frame of App.Device's type from bytes. Bytes that are no frame open the unknown-data
-    ''' dialog and give Nothing.
+    ''' dialog, without waiting for it, and give Nothing.
     ''' </summary>
     Protected Function CreateFrame(ByVal FrameType As Type, ByVal Data As Byte()) As Devices.Device
         Try
             Dim ctor As Reflection.ConstructorInfo = FrameType.GetConstructor(New Type() {GetType(Byte())})
             Return DirectCast(ctor.Invoke(New Object() {Data}), Devices.Device)
         Catch ex As Reflection.TargetInvocationException
-            UI.UnknownDataDialog.ShowAsync(ex, FrameType.Name, BitConverter.ToString(Data))
+            ' Mono's Windows Forms takes one UI thread: there the dialog opens on the owner's.
+            If OS.Runtime = OS.Runtimes.DotNet Then
+                UI.UnknownDataDialog.ShowAsync(ex, FrameType.Name, BitConverter.ToString(Data))
+            Else
+                Post(Sub() UI.UnknownDataDialog.ShowAsyncWorker(New Object() {ex, FrameType.Name, BitConverter.ToString(Data)}))
+            End If
             Return Nothing
         End Try
     End Function

@@ -261,9 +261,10 @@ Namespace UI
             End Get
             Set(ByVal value As Devices.Device)
 
-                ' The selection is cleared first. If no item text equals value.Model, nothing
-                ' stays selected.
-                lvSelector.SelectedIndices.Clear()
+                ' The selection is cleared first, item by item, as Mono's SelectedIndices.Clear
+                ' does nothing before the list is shown. If no item text equals value.Model,
+                ' nothing stays selected.
+                For Each Item As ListViewItem In lvSelector.Items : Item.Selected = False : Next
                 For i As Integer = 0 To lvSelector.Items.Count - 1
                     If lvSelector.Items(i).Text = value.Model Then
                         lvSelector.SelectedIndices.Add(i)

@@ -14,7 +14,7 @@ Namespace UI
             Threading.ThreadPool.QueueUserWorkItem(AddressOf ShowAsyncWorker, New Object() {ex, DeviceName, Data})
         End Sub
 
-        Private Shared Sub ShowAsyncWorker(ByVal State As Object)
+        Friend Shared Sub ShowAsyncWorker(ByVal State As Object)
             Dim Arr As Object() = DirectCast(State, Object())
             Dim ex As Exception = DirectCast(Arr(0), Exception)
             Dim DeviceName As String = DirectCast(Arr(1), String)
