@@ -209,6 +209,11 @@ Public Class ChartTests
             Dim Selected = Function() Ui.Run(Function() Log.SelectedIndices.Cast(Of Integer).ToArray())
             Dim InView = Function(i As Integer) Ui.Run(Function() Log.ClientRectangle.IntersectsWith(Log.Items(i).Bounds))
 
+            ' Pressed and released left of the chart, in the legend: no drag, no zoom.
+            Dim Left As Integer = Field(Of Rectangle)("ChartBounds").Left
+            Invoke("OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, Left - 10, 20, 0))
+            Invoke("OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, Left - 5, 20, 0))
+            Assert.Empty(Events)
             Drag(20, 40)
             Assert.Equal({20, 40}, Events.Last())
             Assert.Equal(Enumerable.Range(20, 21), Selected())

@@ -41,14 +41,11 @@ Public Class NetworkTests
     End Sub
 
     ''' <summary>
-    ''' Stops a server as the main form does: Server.Dispose ends with a SocketException under Mono
-    ''' (it shuts down the listener's fresh socket), which the form ignores.
+    ''' Stops a server as the main form does; Dispose must not throw, or the form keeps the
+    ''' stopped server as App.Server.
     ''' </summary>
     Private Shared Sub [Stop](ByVal Server As TelviZa.Network.Server)
-        Try
-            Server.Dispose()
-        Catch ex As SocketException
-        End Try
+        Server.Dispose()
     End Sub
 
     ''' <summary>
@@ -169,6 +166,45 @@ Public Class NetworkTests
     End Sub
 
     ''' <summary>
+    ''' Replies as discovery hands them to the dialog: picking one fills host and port, for a name
+    ''' with parentheses and for an IPv6 sender; a reply with port 0 is not listed.
+    ''' </summary>
+    <Fact>
+    Public Sub TheDialogTakesHostAndPortFromTheReplyPicked()
+        Dim Flags As Reflection.BindingFlags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
+        Dim Reply = Function(ReplyPort As Integer, Name As String, Source As IPAddress)
+                        Using MS As New MemoryStream
+                            Using Writer As New BinaryWriter(MS, Text.Encoding.ASCII)
+                                Writer.Write(ReplyPort) : Writer.Write(Name) : Writer.Write("Virtual Meter")
+                            End Using
+                            Return New TelviZa.Network.ResponseEventArgs(MS.ToArray(), New IPEndPoint(Source, 3775))
+                        End Using
+                    End Function
+        Dim Dialog As TelviZa.UI.ConnectServerDialog = Ui.Run(Function() New TelviZa.UI.ConnectServerDialog)
+        Ui.OnWindow = Function(F) F Is Dialog
+        Try
+            ' Mono raises the list's selection event only once it is shown.
+            Ui.Run(Sub() Dialog.Show())
+            Dim Answer As Reflection.MethodInfo = Dialog.GetType.GetMethod("AD_ResponseReceived", Flags)
+            Dim List As ListView = DirectCast(Dialog.GetType.GetProperty("lvAD", Flags).GetValue(Dialog), ListView)
+            Dim Picked As New List(Of String)
+            Ui.Run(Sub()
+                       For Each R In {Reply(3791, "Lab (2)", IPAddress.Loopback), Reply(3792, "Lab", IPAddress.IPv6Loopback), Reply(0, "Lab 0", IPAddress.Loopback)}
+                           Answer.Invoke(Dialog, {Nothing, R})
+                       Next
+                       For Each Item As ListViewItem In List.Items.Cast(Of ListViewItem).Where(Function(i) i.Text.StartsWith("Lab")).ToList()
+                           Item.Selected = True
+                           Picked.Add(Dialog.IFaceIP & " " & Dialog.Port.ToString(App.ICul))
+                       Next
+                   End Sub)
+            Assert.Equal({"127.0.0.1 3791", "::1 3792"}, Picked)
+        Finally
+            Ui.OnWindow = Nothing
+            Ui.Run(Sub() Dialog.Dispose())
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' A server whose log is empty and that has no reading yet: the client connects without a
     ''' store and follows the first reading.
     ''' </summary>
@@ -193,6 +229,41 @@ Public Class NetworkTests
         Finally
             [Stop](Server) : Disconnect()
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' A client that leaves while its first packet (the whole log) is still being written does
+    ''' not stop the server: the next client gets its log.
+    ''' </summary>
+    <Fact>
+    Public Sub AClientLeavingMidPacketLeavesTheServerAccepting()
+        Ui.Run(Sub()
+                   App.Data = Store(200000) : App.LastFrame = Frame(1)
+               End Sub)
+        Dim Server As New TelviZa.Network.Server("127.0.0.1", 0)
+        Try
+            Using Leaving As New TcpClient("127.0.0.1", Port(Server))
+                Ui.WaitFor(Function() Server.ClientCount = 1)
+                Leaving.LingerState = New LingerOption(True, 0)
+            End Using
+            Using Staying As New TcpClient("127.0.0.1", Port(Server))
+                Staying.ReceiveTimeout = 30000
+                Dim Got As New Packet
+                Got.Read(New BinaryReader(Staying.GetStream()))
+                Assert.Equal(200000, Got.Data.Count)
+            End Using
+        Finally
+            [Stop](Server) : Disconnect()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The web server stops cleanly, with its accept still pending.
+    ''' </summary>
+    <Fact>
+    Public Sub TheHttpServerStopsWhileWaitingForARequest()
+        Dim Server As New TelviZa.Network.HttpServer("127.0.0.1", 0)
+        Server.Dispose()
     End Sub
 
     ''' <summary>

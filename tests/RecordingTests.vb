@@ -120,6 +120,8 @@ Public Class RecordingTests : Implements IDisposable
     Public Sub ManualTriggerRecordsOnlyTheButtonsFrame()
         Fresh()
         Ui.Call("MenuAdvancedManual_Click", Nothing, EventArgs.Empty)
+        ' Pressed before the first frame: nothing to record.
+        Ui.Call("btnTrigger_Click", Nothing, EventArgs.Empty)
         Feed(1, 2)
         Assert.Empty(Recorded())
         Assert.True(Ui.Run(Function() DirectCast(Ui.GetField("_btnTrigger"), Button).Visible))
@@ -144,6 +146,10 @@ Public Class RecordingTests : Implements IDisposable
         Ui.SetField("MinValue", 2.0) : Ui.SetField("MaxValue", 4.0)
         Feed(1, 2, 3, 4, 5)
         Assert.Equal({2.0, 3, 4}, Recorded())
+        ' Leaving the pause with the last reading out of range keeps the waiting message.
+        Ui.Call("MenuPause_Click", Nothing, EventArgs.Empty)
+        Ui.Call("MenuPause_Click", Nothing, EventArgs.Empty)
+        Assert.True(Ui.Run(Function() DirectCast(Ui.GetField("lblWarning1"), Label).Visible))
     End Sub
 
     <Fact>

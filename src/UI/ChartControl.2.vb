@@ -18,18 +18,19 @@ Partial Friend NotInheritable Class ChartControl
             dlg.Filter = App.L("ChartControl.Context.SaveImageFilter")
             If dlg.ShowDialog = DialogResult.OK Then
                 ' FilterIndex is 1-based, so the localized filter must list PNG, BMP and JPEG in
-                ' exactly this order.
-                Select Case dlg.FilterIndex
-                    Case 1
-                        ' Each case renders a new image through CreateImage.
-                        CreateImage.Save(dlg.FileName, Imaging.ImageFormat.Png)
-                    Case 2
-                        CreateImage.Save(dlg.FileName, Imaging.ImageFormat.Bmp)
-                    Case 3
-                        CreateImage.Save(dlg.FileName, Imaging.ImageFormat.Jpeg)
-                    Case Else
-                        Throw New Exception("Whoops! Unsupported file type selected!")
-                End Select
+                ' exactly this order. The image rendered through CreateImage is released after.
+                Using Img As Bitmap = CreateImage()
+                    Select Case dlg.FilterIndex
+                        Case 1
+                            Img.Save(dlg.FileName, Imaging.ImageFormat.Png)
+                        Case 2
+                            Img.Save(dlg.FileName, Imaging.ImageFormat.Bmp)
+                        Case 3
+                            Img.Save(dlg.FileName, Imaging.ImageFormat.Jpeg)
+                        Case Else
+                            Throw New Exception("Whoops! Unsupported file type selected!")
+                    End Select
+                End Using
             End If
         End Using
     End Sub

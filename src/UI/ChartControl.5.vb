@@ -38,7 +38,8 @@ Partial Friend NotInheritable Class ChartControl
         'Fix for the demo mode bug; Prevent the application from freezing
         'This will occure if you open the Demo file and click with the mouse inside the chart area
         If PtWidth = 0 Then Return
-        If e.Button = Windows.Forms.MouseButtons.Left Then
+        ' Only a drag that began inside the chart zooms.
+        If e.Button = Windows.Forms.MouseButtons.Left AndAlso IsMouseDown Then
             IsMouseDown = False
             MouseDownEnd = e.Location.X
             ' A click without a drag does not zoom.

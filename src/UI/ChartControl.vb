@@ -172,6 +172,10 @@ Friend Partial NotInheritable Class ChartControl
     Private MouseDownStart As Integer
     Private MouseDownEnd As Integer
     Private ContextOpen As Boolean
+    ''' <summary>
+    ''' How often the menu was opened; a delayed reset of ContextOpen checks it is still current.
+    ''' </summary>
+    Private ContextPopups As Integer
 
     Private Shared ReadOnly LegendFont As Font = SystemFonts.DialogFont
     Private Shared ReadOnly LegendFontBold As New Font(LegendFont, FontStyle.Bold)
@@ -429,19 +433,19 @@ Friend Partial NotInheritable Class ChartControl
         'We will set ContextOpen to false delayed, because otherwise the code would continue already when the
         '...collapse event is raised, but the user would click with the mouse only to close the contextmenu...
         'So we must only wait some milliseconds untill MouseDownUp / MouseMove Events are done
-        ThreadPool.QueueUserWorkItem(AddressOf Context_Collapsed, Nothing)
+        ThreadPool.QueueUserWorkItem(AddressOf Context_Collapsed, ContextPopups)
     End Sub
 
     Private Sub Context_Popup(ByVal sender As Object, ByVal e As System.EventArgs) Handles Context.Popup
         ' While this is set, OnMouseDown and OnMouseUp ignore every click.
-        ContextOpen = True
+        ContextOpen = True : ContextPopups += 1
     End Sub
 
     Private Sub Context_Collapsed(ByVal state As Object)
         ' This runs on a thread-pool thread. For one second after the menu closes, clicks on the
-        ' chart are still ignored.
+        ' chart are still ignored, unless the menu was opened again meanwhile.
         Threading.Thread.Sleep(1000)
-        ContextOpen = False
+        If CInt(state) = ContextPopups Then ContextOpen = False
     End Sub
 
 #End Region
@@ -498,7 +502,8 @@ Friend Partial NotInheritable Class ChartControl
 
         Dim MaxItemCount As Integer 'Number of Items we can put into the legend
         ' About one label per 30 scaled pixels. A height of 302 with MulY 1 gives 300 / 30 = 10.
-        MaxItemCount = (Height - 2 * BorderWidth) / (30 * Helper.MulY)
+        ' At least three, so both spacings below have a step.
+        MaxItemCount = Math.Max(3, (Height - 2 * BorderWidth) / (30 * Helper.MulY))
         LegendVal = New List(Of Double)(MaxItemCount - 1)
 
         If App.IsNumeric(ChartData.Min) AndAlso App.IsNumeric(ChartData.Max) Then
@@ -610,7 +615,7 @@ Friend Partial NotInheritable Class ChartControl
 
         Dim item = ChartData(ArrayPos)
 
-        Dim PointDistance As Single = CSng(ChartBounds.Width / (ChartData.Count - 1))
+        Dim PointDistance As Single = CSng(PtWidth)
         Dim xPos As Single = ChartBounds.Left + PointDistance * ArrayPos
         Dim yPos As Single = GetYPos(item.UnitValue)
         g.DrawLine(MouseLinePen, xPos, ChartBounds.Top, xPos, ChartBounds.Bottom)

@@ -65,8 +65,9 @@ Namespace UI
             lvAD.MultiSelect = False
 
             ApplyLayout()
-            ' The search starts only after the list is laid out, so replies have somewhere to go.
-            ' The request payload is empty.
+            ' The search starts only after the list is laid out, so replies have somewhere to go,
+            ' and the handle exists, so they reach this thread. The request payload is empty.
+            CreateHandle()
             AD.PerformSearch(New Byte() {})
 
         End Sub
@@ -113,7 +114,8 @@ Namespace UI
 
         ''' <summary>
         ''' The reply is read as an Int32 port followed by two length-prefixed ASCII strings (name,
-        ''' then protocol). A shorter reply makes the reads throw.
+        ''' then protocol). A shorter reply makes the reads throw. A port outside 1 to 65535 can't
+        ''' be connected to, so that reply is not listed.
         ''' </summary>
         Private Sub AD_ResponseReceived(ByVal sender As Object, _
                                         ByVal e As Network.ResponseEventArgs) Handles AD.ResponseReceived
@@ -134,6 +136,7 @@ Namespace UI
                     respProt = reader.ReadString
                 End Using
             End Using
+            If respPort < 1 OrElse respPort > UInt16.MaxValue Then Return
 
             label = respName _
                 & " (" & e.Source.Address.ToString _
@@ -159,12 +162,13 @@ Namespace UI
 
             If lvAD.SelectedIndices.Count = 1 Then
                 Dim Text As String = lvAD.SelectedItems(0).Text
-                Dim text_idx_start As Integer = Text.IndexOf("(") + 1
-                Dim text_idx_end As Integer = Text.IndexOf(")")
+                ' "name (address:port) - device": the name may hold parentheses, the address colons.
+                Dim text_idx_end As Integer = Text.LastIndexOf(") - ")
+                Dim text_idx_start As Integer = Text.LastIndexOf(" (", text_idx_end) + 2
                 Dim text_idx As String = Text.Substring(text_idx_start, text_idx_end - text_idx_start)
 
-                txtHostOrIP.Text = text_idx.Substring(0, text_idx.IndexOf(":"))
-                nudPort.Value = CInt(text_idx.Substring(text_idx.IndexOf(":") + 1))
+                txtHostOrIP.Text = text_idx.Substring(0, text_idx.LastIndexOf(":"))
+                nudPort.Value = CInt(text_idx.Substring(text_idx.LastIndexOf(":") + 1))
             End If
 
         End Sub

@@ -110,7 +110,8 @@ Namespace UI
                     ' ".jpg". If it is missing or cannot be decoded, the fallback below is used.
                     Using s As IO.Stream = System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream(access & ".jpg")
                         If s Is Nothing Then Throw New App.DeveloperOutOfCoffeeException("Dafuq?! Can't locate my own contents 0.o")
-                        img = New Drawing.Bitmap(s)
+                        ' A copy, as the bitmap would need its stream for as long as it lives.
+                        Using tmp As New Drawing.Bitmap(s) : img = New Drawing.Bitmap(tmp) : End Using
                         pbImage.SizeMode = PictureBoxSizeMode.StretchImage
                     End Using
                 Catch 'Done below
@@ -120,7 +121,7 @@ Namespace UI
                     ' exception leaves this handler.
                     Using s As IO.Stream = System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream(App.NS & ".FallbackImage.png")
                         If s Is Nothing Then Throw New App.DeveloperOutOfCoffeeException("Dafuq?! Can't locate my own contents 0.o")
-                        img = New Drawing.Bitmap(s)
+                        Using tmp As New Drawing.Bitmap(s) : img = New Drawing.Bitmap(tmp) : End Using
                     End Using
                     pbImage.SizeMode = PictureBoxSizeMode.CenterImage
                 End If

@@ -191,9 +191,8 @@ Namespace UI
                 Dim l As String() = result.Split(Environment.NewLine.ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
                 result = String.Empty
                 For t As Integer = 0 To l.Length - 1
-                    ' Output stops at the first framework line, so later application frames are
-                    ' dropped as well. If the first line is a framework line, the result is empty.
-                    If l(t).Contains(" System.") Then Exit For
+                    ' Framework lines are skipped; the application frames after them are kept.
+                    If l(t).Contains(" System.") Then Continue For
                     result += l(t) + Environment.NewLine
                 Next
 

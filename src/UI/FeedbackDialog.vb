@@ -64,8 +64,8 @@ Namespace UI
             txtFeedback.Bounds = New Rectangle( _
                 Helper.OPadX, _
                 lblFeedback.Bottom + Helper.IPadY, _
-                350 - Helper.IPadY, _
-                CInt(100 * Helper.MulX))
+                CInt(350 * Helper.MulX) - Helper.IPadY, _
+                CInt(100 * Helper.MulY))
             txtFeedback.AcceptsReturn = True
 
             'Finish

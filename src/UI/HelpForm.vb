@@ -58,6 +58,8 @@ Namespace UI
             ' A failed delete is ignored so that closing never throws.
             Try
                 File.Delete(TempFile)
+                ' The empty file that the temp name was taken from.
+                File.Delete(Path.ChangeExtension(TempFile, Nothing))
             Catch
             End Try
         End Sub

@@ -443,6 +443,8 @@ Partial Friend NotInheritable Class MainForm
 
 
 	Private Sub btnTrigger_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnTrigger.Click
+		' Before the first frame there is nothing to record.
+		If App.LastFrame Is Nothing Then Return
 		App.Data.AddEntry(App.LastFrame)
 		UpdateListview(App.LastFrame)
 		Chart.Update()
@@ -1325,7 +1327,7 @@ Partial Friend NotInheritable Class MainForm
 			Case Else : Throw New Exception("Unknown warning state!")
 		End Select
 
-		If MinValue <> MaxValue AndAlso App.LastFrame IsNot Nothing AndAlso App.LastFrame.Primary.UnitValue > MaxValue AndAlso App.LastFrame.Primary.UnitValue < MinValue Then
+		If MinValue <> MaxValue AndAlso App.LastFrame IsNot Nothing AndAlso (App.LastFrame.Primary.UnitValue > MaxValue OrElse App.LastFrame.Primary.UnitValue < MinValue) Then
 			ShowWarn = True
 		End If
 
@@ -1418,9 +1420,9 @@ Partial Friend NotInheritable Class MainForm
 
 		If MenuFileDisableStandby.Checked Then
 			If App.Connection IsNot Nothing AndAlso App.Connection.IsConnected Then
-				PreventStandby = False
-			Else
 				PreventStandby = True
+			Else
+				PreventStandby = False
 			End If
 		Else : PreventStandby = False
 		End If

@@ -217,13 +217,15 @@ Friend MustInherit Class LcdBase
             If Not Sfd.ShowDialog = DialogResult.OK Then Return
 
             ' FilterIndex is 1-based and must follow the entry order of the translated filter:
-            ' PNG, BMP, then JPEG.
-            Select Case Sfd.FilterIndex
-                Case 1 : CreateImage().Save(Sfd.FileName, ImageFormat.Png)
-                Case 2 : CreateImage().Save(Sfd.FileName, ImageFormat.Bmp)
-                Case 3 : CreateImage().Save(Sfd.FileName, ImageFormat.Jpeg)
-                Case Else : Throw New App.DeveloperOutOfCoffeeException("Whoops! Unsupported file type selected!")
-            End Select
+            ' PNG, BMP, then JPEG. The image is released after.
+            Using Img As Bitmap = CreateImage()
+                Select Case Sfd.FilterIndex
+                    Case 1 : Img.Save(Sfd.FileName, ImageFormat.Png)
+                    Case 2 : Img.Save(Sfd.FileName, ImageFormat.Bmp)
+                    Case 3 : Img.Save(Sfd.FileName, ImageFormat.Jpeg)
+                    Case Else : Throw New App.DeveloperOutOfCoffeeException("Whoops! Unsupported file type selected!")
+                End Select
+            End Using
         End Using
     End Sub
 
