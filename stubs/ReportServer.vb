@@ -1,15 +1,20 @@
 Imports System.IO
 Imports System.Net
+Imports System.Net.Security
 Imports System.Net.Sockets
+Imports System.Security.Cryptography.X509Certificates
 Imports System.Text
 Imports System.Threading
 
 ''' <summary>
 ''' STAND-IN, not the real report server. The program posts feedback and error reports to
-''' http://reports.example/Feedback.ashx and BugReport.ashx, which can't be had here. This listens on
-''' 127.0.0.1:PORT as the HTTP proxy the program is pointed at (http_proxy=http://127.0.0.1:PORT), so
-''' every request arrives with its absolute URL. It takes each posted form whatever the URL, prints
-''' its fields, keeps them in Received, and answers Reply ("200 OK") with status 200.
+''' https://reports.example/Feedback.ashx and BugReport.ashx, which can't be had here. This listens on
+''' 127.0.0.1:PORT as the HTTP proxy the program is pointed at (http_proxy=http://127.0.0.1:PORT).
+''' An https request arrives as CONNECT host:443; the stand-in then speaks TLS itself, with
+''' Certificate, a self-signed certificate for reports.example that openssl makes at the start (the
+''' program must trust it), and reads the request inside. A plain http request arrives with its
+''' absolute URL. It takes each posted form whatever the URL, prints its fields, keeps them in
+''' Received, and answers Reply ("200 OK") with status 200.
 ''' </summary>
 Public Module ReportServer
 
@@ -33,11 +38,18 @@ Public Module ReportServer
     Public Reply As String = "200 OK"
 
     ''' <summary>
+    ''' The certificate the stand-in shows for reports.example, with its private key; Start makes it.
+    ''' </summary>
+    Public Certificate As X509Certificate2
+
+    ''' <summary>
     ''' Serves on 127.0.0.1:Port until the process is ended.
     ''' </summary>
     Public Sub Run(ByVal Port As Integer)
         Dim Listener As TcpListener = Start(Port)
         Console.WriteLine("report server (stand-in) on 127.0.0.1:" & CType(Listener.LocalEndpoint, IPEndPoint).Port)
+        File.WriteAllText("report-server.pem", "-----BEGIN CERTIFICATE-----" & vbLf & Convert.ToBase64String(Certificate.Export(X509ContentType.Cert), Base64FormattingOptions.InsertLineBreaks) & vbLf & "-----END CERTIFICATE-----" & vbLf)
+        Console.WriteLine("its certificate: report-server.pem (trust it with: cert-sync --user report-server.pem)")
         Thread.Sleep(Timeout.Infinite)
     End Sub
 
@@ -46,6 +58,7 @@ Public Module ReportServer
     ''' listener is stopped.
     ''' </summary>
     Public Function Start(ByVal Port As Integer) As TcpListener
+        If Certificate Is Nothing Then Certificate = MakeCertificate()
         Dim Listener As New TcpListener(IPAddress.Loopback, Port)
         Listener.Start()
         Dim T As New Thread(Sub() Serve(Listener)) With {.IsBackground = True, .Name = "ReportServer"}
@@ -67,7 +80,7 @@ Public Module ReportServer
             End Try
             Using Client
                 Try
-                    Answer(Client.GetStream())
+                    Answer(Client.GetStream(), "")
                 Catch ex As IOException
                     Console.Error.WriteLine("report server: " & ex.Message)
                 End Try
@@ -77,15 +90,16 @@ Public Module ReportServer
 
     ''' <summary>
     ''' Reads one request and answers it. A form-urlencoded body is plain ASCII, so one character is
-    ''' one byte and the reader can take Content-Length characters.
+    ''' one byte and the reader can take Content-Length characters. Prefix goes before the URL of a
+    ''' request inside a tunnel, which names only its path.
     ''' </summary>
-    Private Sub Answer(ByVal Stream As NetworkStream)
+    Private Sub Answer(ByVal Stream As Stream, ByVal Prefix As String)
         Stream.ReadTimeout = 30000
         Dim Reader As New StreamReader(Stream, Encoding.ASCII)
         Dim RequestLine As String = Reader.ReadLine()
         If String.IsNullOrEmpty(RequestLine) Then Return
         Dim Parts As String() = RequestLine.Split(" "c)
-        Dim Got As New Report With {.Method = Parts(0), .Url = If(Parts.Length > 1, Parts(1), "")}
+        Dim Got As New Report With {.Method = Parts(0), .Url = Prefix & If(Parts.Length > 1, Parts(1), "")}
 
         Dim Length As Integer = 0
         Dim Expect100 As Boolean = False
@@ -99,6 +113,16 @@ Public Module ReportServer
             If Name = "content-length" Then Length = CInt(Value)
             If Name = "expect" AndAlso Value.ToLowerInvariant() = "100-continue" Then Expect100 = True
         Loop
+
+        If Got.Method = "CONNECT" Then
+            ' The client asks nothing more until the tunnel is open, so the reader holds no TLS bytes.
+            Send(Stream, "HTTP/1.1 200 Connection established" & vbCrLf & vbCrLf)
+            Using Tls As New SslStream(Stream)
+                Tls.AuthenticateAsServer(Certificate)
+                Answer(Tls, "https://" & Got.Url.Replace(":443", ""))
+            End Using
+            Return
+        End If
 
         If Expect100 Then Send(Stream, "HTTP/1.1 100 Continue" & vbCrLf & vbCrLf)
         Dim Body(Length - 1) As Char
@@ -136,9 +160,34 @@ Public Module ReportServer
         Stream.Write(Text, 0, Text.Length)
     End Sub
 
-    Private Sub Send(ByVal Stream As NetworkStream, ByVal Text As String)
+    Private Sub Send(ByVal Stream As Stream, ByVal Text As String)
         Dim Bytes As Byte() = Encoding.ASCII.GetBytes(Text)
         Stream.Write(Bytes, 0, Bytes.Length)
+    End Sub
+
+    ''' <summary>
+    ''' A new key and self-signed certificate for reports.example, made by openssl in a folder of
+    ''' its own and read back as PKCS#12 (in algorithms that Mono reads).
+    ''' </summary>
+    Private Function MakeCertificate() As X509Certificate2
+        Dim Folder As String = Path.Combine(Path.GetTempPath(), "report-server-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Folder)
+        Try
+            OpenSsl(Folder, "req -x509 -newkey rsa:2048 -nodes -days 30 -subj /CN=reports.example -addext subjectAltName=DNS:reports.example -keyout key.pem -out cert.pem")
+            OpenSsl(Folder, "pkcs12 -export -inkey key.pem -in cert.pem -out cert.pfx -passout pass:stand-in -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1")
+            Return New X509Certificate2(Path.Combine(Folder, "cert.pfx"), "stand-in", X509KeyStorageFlags.Exportable)
+        Finally
+            Directory.Delete(Folder, True)
+        End Try
+    End Function
+
+    Private Sub OpenSsl(ByVal Folder As String, ByVal Arguments As String)
+        Dim Info As New ProcessStartInfo("openssl", Arguments) With {.WorkingDirectory = Folder, .UseShellExecute = False, .RedirectStandardError = True}
+        Using Proc As Process = Process.Start(Info)
+            Dim Errors As String = Proc.StandardError.ReadToEnd()
+            Proc.WaitForExit()
+            If Proc.ExitCode <> 0 Then Throw New InvalidOperationException("openssl " & Arguments & ": " & Errors)
+        End Using
     End Sub
 
 End Module

@@ -1,12 +1,14 @@
 Imports System.Net
 Imports System.Net.Sockets
+Imports System.Net.Security
 Imports System.Reflection
 Imports TelviZa
 Imports TelviZa.Stubs
 
 ''' <summary>
 ''' Help > Send feedback and the error dialog's Send, through Core.Online, against the report
-''' server's stand-in on 127.0.0.1, which the program reaches as its proxy.
+''' server's stand-in on 127.0.0.1, which the program reaches as its proxy. The stand-in's own
+''' certificate is trusted while the tests run, if it names the host.
 ''' </summary>
 Public Class OnlineTests
     Implements IDisposable
@@ -20,12 +22,16 @@ Public Class OnlineTests
         End SyncLock
         ReportServer.Reply = "200 OK"
         WebRequest.DefaultWebProxy = New WebProxy("http://127.0.0.1:" & CType(Listener.LocalEndpoint, IPEndPoint).Port)
+        ServicePointManager.ServerCertificateValidationCallback =
+            Function(s, Cert, Chain, Errors) (Errors And SslPolicyErrors.RemoteCertificateNameMismatch) = 0 AndAlso
+                                             Cert.GetCertHashString() = ReportServer.Certificate.GetCertHashString()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Ui.OnWindow = Nothing
         Listener.Stop()
         WebRequest.DefaultWebProxy = SavedProxy
+        ServicePointManager.ServerCertificateValidationCallback = Nothing
         ReportServer.Reply = "200 OK"
     End Sub
 
@@ -37,7 +43,7 @@ Public Class OnlineTests
 
         Dim Got As ReportServer.Report = Reports().Single()
         Assert.Equal("POST", Got.Method)
-        Assert.Equal("http://reports.example/Feedback.ashx", Got.Url)
+        Assert.Equal("https://reports.example/Feedback.ashx", Got.Url)
         Dim Version As String = FileVersionInfo.GetVersionInfo(Ui.Asm.Location).FileVersion
         Assert.Equal({"Version   |" & Version, "OS        |" & OS.ToString(), "Name      |Jo Tester", "EMail     |", "Feedback  |" & Text},
                      Got.Fields.Select(Function(f) f.Key & "|" & f.Value).ToArray())
@@ -93,7 +99,7 @@ Public Class OnlineTests
         Assert.True(Ui.WaitFor(Function() Dialog.IsDisposed))
         If Not Reachable Then Return
         Dim Got As ReportServer.Report = Reports().Single()
-        Assert.Equal("http://reports.example/BugReport.ashx", Got.Url)
+        Assert.Equal("https://reports.example/BugReport.ashx", Got.Url)
         Dim Fields As Dictionary(Of String, String) = Got.Fields.ToDictionary(Function(f) f.Key, Function(f) f.Value)
         Assert.Equal("what I did", Fields("Feedback  "))
         Assert.StartsWith(vbCrLf & "► System.InvalidOperationException - a fault to report" & vbCrLf, Fields("Exception "))

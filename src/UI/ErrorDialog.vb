@@ -121,7 +121,7 @@ Namespace UI
 
             Try
                 'Send
-                Dim r As String = TelviZa.Core.Online.SendForm(d, New Uri("http://reports.example/BugReport.ashx"))
+                Dim r As String = TelviZa.Core.Online.SendForm(d, New Uri("https://reports.example/BugReport.ashx"))
                 ' Any reply not starting with "200 OK" (case ignored) is thrown as an exception,
                 ' so the server's text reaches the same failure message.
                 If Not r.StartsWith("200 OK", StringComparison.OrdinalIgnoreCase) Then

@@ -95,7 +95,7 @@ Namespace UI
 
             Try
                 'Send
-                Dim r As String = TelviZa.Core.Online.SendForm(d, New Uri("http://reports.example/Feedback.ashx"))
+                Dim r As String = TelviZa.Core.Online.SendForm(d, New Uri("https://reports.example/Feedback.ashx"))
                 ' Any reply that does not start with "200 OK" (case ignored) goes through the
                 ' failure path, and the server's text is shown to the user.
                 If Not r.StartsWith("200 OK", StringComparison.OrdinalIgnoreCase) Then
