@@ -22,9 +22,8 @@ Friend NotInheritable Class AlertDialog : Inherits DialogBase
         lblValue.Text = App.L("TriggerDialogs.Value")
         lblValue.Location = New Point(Helper.OPadX, Helper.OPadX + 2)
 
-        ' These are the same numbers as DefaultLabelWidth and DefaultControlWidth, scaled by MulX.
-        cbType.Bounds = New Rectangle(CInt(140.0F * Helper.MulX), Helper.OPadY, _
-                                      CInt(210.0F * Helper.MulX), CInt(21.0F * Helper.MulY))
+        cbType.Bounds = New Rectangle(CInt(DefaultLabelWidth * Helper.MulX), Helper.OPadY, _
+                                      CInt(DefaultControlWidth * Helper.MulX), CInt(21.0F * Helper.MulY))
         cbType.DropDownStyle = ComboBoxStyle.DropDownList
         ' Items come from one translated text, one per line. Splitting on CR and LF leaves empty
         ' entries between them, and those are dropped. The order must match the indices used in

@@ -37,8 +37,8 @@ Namespace UI
             lblHostOrIP.Text = App.L("ConnectServerDialog.HostOrIP")
 
             txtHostOrIP.Bounds = New Rectangle( _
-                CInt(140 * Helper.MulX), Helper.OPadY, _
-                CInt(210 * Helper.MulX), CInt(21 * Helper.MulY))
+                CInt(DefaultLabelWidth * Helper.MulX), Helper.OPadY, _
+                CInt(DefaultControlWidth * Helper.MulX), CInt(21 * Helper.MulY))
 
             lblPortText.AutoSize = True
             lblPortText.Location = New Point(Helper.OPadX, txtHostOrIP.Bottom + Helper.IPadY + 2)

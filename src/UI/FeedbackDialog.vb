@@ -42,18 +42,18 @@ Namespace UI
             lblUser.Location = New Point(Helper.OPadX, lblPrivateDataHeader.Bottom + Helper.IPadY + 2)
             lblUser.Text = App.L("FeedbackDialog.YourName")
             txtUser.Bounds = New Rectangle( _
-                CInt(140 * Helper.MulX) + Helper.IPadX, _
+                CInt(DefaultLabelWidth * Helper.MulX) + Helper.IPadX, _
                 lblUser.Top, _
-                CInt(210 * Helper.MulX), _
+                CInt(DefaultControlWidth * Helper.MulX), _
                 lblUser.Height)
 
             lblEmail.AutoSize = True
             lblEmail.Location = New Point(Helper.OPadX, txtUser.Bottom + Helper.IPadY + 2)
             lblEmail.Text = App.L("FeedbackDialog.YourEmail")
             txtEmail.Bounds = New Rectangle( _
-                CInt(140 * Helper.MulX) + Helper.IPadX, _
+                CInt(DefaultLabelWidth * Helper.MulX) + Helper.IPadX, _
                 lblEmail.Top, _
-                CInt(210 * Helper.MulX), _
+                CInt(DefaultControlWidth * Helper.MulX), _
                 lblEmail.Height)
 
             lblFeedback.AutoSize = True

@@ -28,8 +28,8 @@ Namespace UI
             lblValue.Text = App.L("TriggerDialogs.Value")
             lblValue.Location = New Point(Helper.OPadX, Helper.OPadY + 2)
             dtpValue.Bounds = New Rectangle( _
-                CInt(140 * Helper.MulX), Helper.OPadY, _
-                CInt(210 * Helper.MulX), CInt(21 * Helper.MulY))
+                CInt(DefaultLabelWidth * Helper.MulX), Helper.OPadY, _
+                CInt(DefaultControlWidth * Helper.MulX), CInt(21 * Helper.MulY))
             dtpValue.Format = DateTimePickerFormat.Time
             dtpValue.ShowUpDown = True
 

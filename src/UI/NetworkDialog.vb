@@ -36,8 +36,8 @@ Namespace UI
             lblIP.Text = App.L("ConnectLanDialog.IP")
             lblIP.Location = New Point(Helper.OPadX, Helper.OPadY + 2)
             txtIP.Bounds = New Rectangle( _
-                CInt(140 * Helper.MulX), Helper.OPadY, _
-                CInt(210 * Helper.MulX), CInt(21 * Helper.MulY))
+                CInt(DefaultLabelWidth * Helper.MulX), Helper.OPadY, _
+                CInt(DefaultControlWidth * Helper.MulX), CInt(21 * Helper.MulY))
 
             lblPort.AutoSize = True
             lblPort.Text = App.L("ConnectLanDialog.Port")

@@ -32,8 +32,8 @@ Namespace UI
             lblMaxValue.Text = App.L("TriggerDialogs.ValueMax")
             lblMaxValue.Location = New Point(Helper.OPadX, Helper.OPadY + 2)
             nudMaxValue.Bounds = New Rectangle( _
-                CInt(140 * Helper.MulX), Helper.OPadY, _
-                CInt(210 * Helper.MulX), CInt(21 * Helper.MulY))
+                CInt(DefaultLabelWidth * Helper.MulX), Helper.OPadY, _
+                CInt(DefaultControlWidth * Helper.MulX), CInt(21 * Helper.MulY))
             ' Bounds have six decimal places, and both boxes start open over the whole Decimal
             ' range.
             nudMaxValue.DecimalPlaces = 6

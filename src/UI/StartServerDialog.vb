@@ -32,7 +32,7 @@ Namespace UI
             lblInterfaceText.AutoSize = True
             lblInterfaceText.Location = New Point(OPadX, OPadY + 2)
             lblInterfaceText.Text = L("StartServerDialog.Interface")
-            cbInterface.Bounds = New Rectangle(CInt(140 * MulX), OPadY, CInt(210 * MulX), CInt(21 * MulY))
+            cbInterface.Bounds = New Rectangle(CInt(DefaultLabelWidth * MulX), OPadY, CInt(DefaultControlWidth * MulX), CInt(21 * MulY))
             cbInterface.DropDownStyle = ComboBoxStyle.DropDownList
 
             lblPortText.AutoSize = True

@@ -18,7 +18,7 @@ Namespace UI
             lblStartTime.AutoSize = True
             lblStartTime.Text = L("TriggerDialogs.RegionStart")
             lblStartTime.Location = New Point(OPadX, OPadY + 2)
-            dtpStartTime.Bounds = New Rectangle(CInt(140 * MulX), OPadY, CInt(210 * MulX), CInt(21 * MulY))
+            dtpStartTime.Bounds = New Rectangle(CInt(DefaultLabelWidth * MulX), OPadY, CInt(DefaultControlWidth * MulX), CInt(21 * MulY))
             ' Only the time of day is edited, so the picker shows HH:mm:ss with a spinner.
             dtpStartTime.CustomFormat = "HH:mm:ss"
             dtpStartTime.Format = DateTimePickerFormat.Custom

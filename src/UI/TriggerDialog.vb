@@ -19,7 +19,7 @@ Namespace UI
             lblValue.AutoSize = True
             lblValue.Text = L("TriggerDialogs.Value")
             lblValue.Location = New Point(OPadX, OPadY + 2)
-            cbType.Bounds = New Rectangle(CInt(140 * MulX), OPadY, CInt(210 * MulX), CInt(21 * MulY))
+            cbType.Bounds = New Rectangle(CInt(DefaultLabelWidth * MulX), OPadY, CInt(DefaultControlWidth * MulX), CInt(21 * MulY))
             cbType.DropDownStyle = ComboBoxStyle.DropDownList
             ' Entries come from the translation split on CR/LF, with empty parts dropped. Their
             ' order must match the indices used in Trigger: 0 means no trigger and 1 to 4 are the

@@ -40,7 +40,7 @@ Namespace UI
             lblDetails.Location = New Point(OPadX, OPadX + 2)
             txtDetails.ReadOnly = True
             txtDetails.Multiline = True
-            txtDetails.Bounds = New Rectangle(OPadX, lblDetails.Bottom + IPadY, CInt(210 * MulX), CInt(200 * MulY))
+            txtDetails.Bounds = New Rectangle(OPadX, lblDetails.Bottom + IPadY, CInt(DefaultControlWidth * MulX), CInt(200 * MulY))
             txtDetails.Font = SmallFixedFont
             ApplyLayout()
             ' ApplyLayout has now sized the form, so the text box is widened to the client width
