@@ -901,23 +901,21 @@ Namespace Network
                 Client.Buffer = New BufferedStream(Client.Stream)
                 Client.Writer = New BinaryWriter(Client.Buffer)
 
-                Dim CurrentConnection As Connection = Client
                 SyncLock Me.Clients
-                    Me.Clients.Add(CurrentConnection)
+                    Me.Clients.Add(Client)
                 End SyncLock
                 'The next client is accepted before sending, so a client that leaves mid-packet
                 'doesn't stop the accepting.
                 Me.Serv.BeginAcceptTcpClient(AddressOf Me.Accept, Nothing)
 
                 'Send initial packet.
-                SyncLock (CurrentConnection)
-                    Dim InitialPacket As New Packet With {.Version = 1, .SequenceNr = CurrentConnection.SequenceNr, _
+                SyncLock Client
+                    Dim InitialPacket As New Packet With {.Version = 1, .SequenceNr = Client.SequenceNr, _
                                                           .ContainsFrame = (App.LastFrame IsNot Nothing), _
                                                           .ContainsData = (App.Data IsNot Nothing), _
                                                           .Frame = App.LastFrame, .Data = App.Data}
-                    InitialPacket.Write(CurrentConnection.Writer)
-                    CurrentConnection.Writer.Flush()
-                    Client = CurrentConnection
+                    InitialPacket.Write(Client.Writer)
+                    Client.Writer.Flush()
                     Client.SequenceNr += 1
                 End SyncLock
             Catch ex As ObjectDisposedException

@@ -151,13 +151,13 @@ Namespace UI
             ' 4, then 8.
             While Current IsNot Nothing
                 'Write exception information
-                m += New String(CChar(" "), Spaces) + "► " + Current.GetType().ToString().Replace("+"c, "."c) + " - " + Current.Message + App.CrLf
+                m += New String(" "c, Spaces) + "► " + Current.GetType().ToString().Replace("+"c, "."c) + " - " + Current.Message + App.CrLf
                 ' StackTrace is Nothing for an exception that was never thrown, so only its header
                 ' line is written.
                 If Not String.IsNullOrEmpty(Current.StackTrace) Then
                     ' Only the first trace line gets the indent; later lines keep their own
                     ' leading spaces.
-                    m += New String(CChar(" "), Spaces) + "  " + CleanUpStackTrace(Current.StackTrace, RemoveDotNet)
+                    m += New String(" "c, Spaces) + "  " + CleanUpStackTrace(Current.StackTrace, RemoveDotNet)
                 End If
 
                 Spaces += 4

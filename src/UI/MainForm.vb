@@ -776,7 +776,7 @@ Partial Friend NotInheritable Class MainForm
 		Else : MenuConnectionDisConnect.Text = App.L("MainForm.Menu.ConnectionConnect")
 		End If
 		' While connected with a server running, the disconnect item is disabled.
-		MenuConnectionDisConnect.Enabled = If(IsConnected AndAlso IsServerRunning, CBool(0), CBool(1))
+		MenuConnectionDisConnect.Enabled = Not (IsConnected AndAlso IsServerRunning)
 		' For serial-capable devices the placeholder turns the item into a submenu filled in its
 		' Popup. While connected it is cleared so the item acts as Disconnect.
 		If (App.Device.Connection And ConnectionType.Serial) <> 0 Then
@@ -791,7 +791,7 @@ Partial Friend NotInheritable Class MainForm
 		Else : MenuConnectionStartStopServer.Text = App.L("MainForm.Menu.ConnectionServer")
 		End If
 		' Serving is possible only while connected to a device, not as a network client.
-		MenuConnectionStartStopServer.Enabled = If(IsConnected AndAlso Not TypeOf App.Connection Is Connection.Network, CBool(1), CBool(0))
+		MenuConnectionStartStopServer.Enabled = IsConnected AndAlso Not TypeOf App.Connection Is Connection.Network
 	End Sub
 
 	Private Sub MenuConnectionDevice_Click(ByVal sender As Object, ByVal e As EventArgs) Handles MenuConnectionDevice.Click
@@ -1045,7 +1045,6 @@ Partial Friend NotInheritable Class MainForm
 
 	Private Sub PreloadComPorts()
 		Dim Ignore As System.Collections.ObjectModel.ReadOnlyCollection(Of String) = Serial.ComPorts
-		Ignore = Nothing
 	End Sub
 
 	Private Sub CheckServerWithTrigger()
