@@ -92,10 +92,8 @@ Public Module OS
                 Case Else
                     BitWidth = Bitness.Unknown
             End Select
-            ' The OS variable is reused here. Any non-empty WINESERVER value in the process
-            ' environment is taken to mean Wine.
-            OS = Environment.GetEnvironmentVariable("WINESERVER", EnvironmentVariableTarget.Process)
-            If Not String.IsNullOrEmpty(OS) Then IsInWine = True
+            ' Any non-empty WINESERVER value in the process environment is taken to mean Wine.
+            If Not String.IsNullOrEmpty(Environment.GetEnvironmentVariable("WINESERVER", EnvironmentVariableTarget.Process)) Then IsInWine = True
             ' Environment.ProcessorCount counts logical processors.
             CoreCount = Environment.ProcessorCount
         Catch Ex As Exception
@@ -172,7 +170,6 @@ Public Module OS
     End Function
     Private Function GetOS_MacOS() As String
         Try
-            Dim ReturnedFile As String
             Dim ReturnList As New List(Of String)
             Using PC As New Process
                 PC.StartInfo.CreateNoWindow = True
@@ -192,10 +189,10 @@ Public Module OS
                 If Line.StartsWith("ProductName:") Then OSName = Line.Substring(Line.IndexOf(":") + 1).Trim
                 If Line.StartsWith("ProductVersion:") Then OSVersion = Line.Substring(Line.IndexOf(":") + 1).Trim
             Next
-            ReturnedFile = GetOSName_MacOS(OSVersion)
+            Dim CodeName As String = GetOSName_MacOS(OSVersion)
             ' When the version has no known codename, the codename is left out of the name.
-            If String.IsNullOrEmpty(ReturnedFile) Then Return OSName & " " & OSVersion & " (" & Environment.OSVersion.ToString & ")"
-            Return OSName & " " & ReturnedFile & " " & OSVersion & " (" & Environment.OSVersion.ToString & ")"
+            If String.IsNullOrEmpty(CodeName) Then Return OSName & " " & OSVersion & " (" & Environment.OSVersion.ToString & ")"
+            Return OSName & " " & CodeName & " " & OSVersion & " (" & Environment.OSVersion.ToString & ")"
         Catch
             Return Nothing
         End Try
@@ -238,10 +235,10 @@ Public Module OS
                         ' Splitting on both CR and LF with RemoveEmptyEntries stops CRLF line
                         ' endings from producing empty lines.
                         Dim Lines() = Result.Split(Environment.NewLine.ToCharArray, StringSplitOptions.RemoveEmptyEntries)
-                        For Each Lng In Lines
+                        For Each Line In Lines
                             ' Substring(8) skips "VERSION" and the character after it. For
                             ' example, "Version 1.2" adds "1.2".
-                            If Lng.ToUpperInvariant.StartsWith("VERSION") Then ReturnedString &= Lng.Substring(8).Trim
+                            If Line.ToUpperInvariant.StartsWith("VERSION") Then ReturnedString &= Line.Substring(8).Trim
                         Next
                     Catch
                         Return Nothing
@@ -254,8 +251,7 @@ Public Module OS
         End Try
     End Function
     Private Function GetOS_Windows() As OperatingSystem
-        Dim Result As OperatingSystem = Environment.OSVersion
-        Return Result
+        Return Environment.OSVersion
     End Function
     Private Function GetOSName_Windows(ByVal Version As OperatingSystem) As String
         'X = Major
@@ -263,7 +259,6 @@ Public Module OS
         'Z = Build
         Dim OSVersionInfo As New NativeTypes.OSVersionInfoEX
         Try
-            OSVersionInfo = New NativeTypes.OSVersionInfoEX
             ' The structure size must be set before GetVersionEx is called.
             OSVersionInfo.OSVersionInfoSize = System.Runtime.InteropServices.Marshal.SizeOf(OSVersionInfo.GetType)
             ' A size of 0 marks the structure as invalid. Every edition lookup below checks for a
@@ -273,9 +268,6 @@ Public Module OS
         Catch
             OSVersionInfo.OSVersionInfoSize = 0
         End Try
-        If OSVersionInfo.OSVersionInfoSize > 0 Then
-
-        End If
         ' Combinations that no Case matches fall through to Return Nothing.
         Select Case Version.Version.Major
             Case 1
