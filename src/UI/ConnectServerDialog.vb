@@ -88,7 +88,7 @@ Namespace UI
         Protected Overrides Function OnValidate() As Boolean
 
             Try
-                Dim ips As Net.IPAddress() = System.Net.Dns.GetHostAddresses(txtHostOrIP.Text)
+                System.Net.Dns.GetHostAddresses(txtHostOrIP.Text)
                 Return True
 
             Catch
@@ -113,27 +113,26 @@ Namespace UI
         End Property
 
         ''' <summary>
-        ''' The reply is read as an Int32 port followed by two length-prefixed ASCII strings (name,
-        ''' then protocol). A shorter reply makes the reads throw. A port outside 1 to 65535 can't
+        ''' The reply is read as an Int32 port followed by two length-prefixed ASCII strings (the
+        ''' server's machine name, then its device). A shorter reply makes the reads throw. A port outside 1 to 65535 can't
         ''' be connected to, so that reply is not listed.
         ''' </summary>
         Private Sub AD_ResponseReceived(ByVal sender As Object, _
                                         ByVal e As Network.ResponseEventArgs) Handles AD.ResponseReceived
 
             Dim label As String
-            Dim b() As Byte = e.Data
             Dim respPort As Integer
             Dim respName As String
-            Dim respProt As String
+            Dim respDevice As String
 
             Using ms As New IO.MemoryStream
-                ms.Write(b, 0, b.Length)
+                ms.Write(e.Data, 0, e.Data.Length)
                 ms.Position = 0
 
                 Using reader As New IO.BinaryReader(ms, System.Text.Encoding.ASCII)
                     respPort = reader.ReadInt32
                     respName = reader.ReadString
-                    respProt = reader.ReadString
+                    respDevice = reader.ReadString
                 End Using
             End Using
             If respPort < 1 OrElse respPort > UInt16.MaxValue Then Return
@@ -141,7 +140,7 @@ Namespace UI
             label = respName _
                 & " (" & e.Source.Address.ToString _
                 & ":" & respPort.ToString(App.ICul) & ")" _
-                & " - " & respProt
+                & " - " & respDevice
             ' A reply may arrive off the UI thread, so adding the list item is marshalled to it.
             If Me.InvokeRequired Then
                 Me.Invoke(New AddADEntryDelegate(AddressOf AddADEntry), New Object() {label})
@@ -163,12 +162,12 @@ Namespace UI
             If lvAD.SelectedIndices.Count = 1 Then
                 Dim Text As String = lvAD.SelectedItems(0).Text
                 ' "name (address:port) - device": the name may hold parentheses, the address colons.
-                Dim text_idx_end As Integer = Text.LastIndexOf(") - ")
-                Dim text_idx_start As Integer = Text.LastIndexOf(" (", text_idx_end) + 2
-                Dim text_idx As String = Text.Substring(text_idx_start, text_idx_end - text_idx_start)
+                Dim EndpointEnd As Integer = Text.LastIndexOf(") - ")
+                Dim EndpointStart As Integer = Text.LastIndexOf(" (", EndpointEnd) + 2
+                Dim Endpoint As String = Text.Substring(EndpointStart, EndpointEnd - EndpointStart)
 
-                txtHostOrIP.Text = text_idx.Substring(0, text_idx.LastIndexOf(":"))
-                nudPort.Value = CInt(text_idx.Substring(text_idx.LastIndexOf(":") + 1))
+                txtHostOrIP.Text = Endpoint.Substring(0, Endpoint.LastIndexOf(":"))
+                nudPort.Value = CInt(Endpoint.Substring(Endpoint.LastIndexOf(":") + 1))
             End If
 
         End Sub
