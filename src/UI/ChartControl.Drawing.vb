@@ -32,7 +32,7 @@ Partial Friend NotInheritable Class ChartControl
                 LegendTexts(i) = ChrW(8734) & " " & Unit
             End If
             ' The zero label is drawn bold, so it is measured bold.
-            Dim TextSize As SizeF = DummyG.MeasureString(LegendTexts(i), If(LegendValues(i) = 0, LegendFontBold, LegendFont))
+            Dim TextSize As SizeF = MeasureGraphics.MeasureString(LegendTexts(i), If(LegendValues(i) = 0, LegendFontBold, LegendFont))
             LegendTextMaxDimension.Width = Math.Max(LegendTextMaxDimension.Width, CInt(Math.Ceiling(TextSize.Width)))
             LegendTextMaxDimension.Height = Math.Max(LegendTextMaxDimension.Height, CInt(Math.Ceiling(TextSize.Height)))
         Next

@@ -72,8 +72,8 @@ Friend Partial NotInheritable Class ChartControl
 
 #Region "Fields & Functions"
 
-    Private Shared ReadOnly DummyB As New Bitmap(1, 1, Imaging.PixelFormat.Format24bppRgb)
-    Private Shared ReadOnly DummyG As Graphics = Graphics.FromImage(DummyB)
+    Private Shared ReadOnly MeasureBitmap As New Bitmap(1, 1, Imaging.PixelFormat.Format24bppRgb)
+    Private Shared ReadOnly MeasureGraphics As Graphics = Graphics.FromImage(MeasureBitmap)
 
     Private Const HalfBorderWidth As Single = 0.5
 
@@ -160,7 +160,7 @@ Friend Partial NotInheritable Class ChartControl
     Private Shared ReadOnly DetailsFont As New Font(SystemFonts.DialogFont, FontStyle.Bold)
     Private Shared ReadOnly DetailsTextColor As Color = Color.Black
     Private Shared ReadOnly DetailsSelectionColor As Color = Color.FromArgb(127, SystemColors.Highlight)
-    Private Shared ReadOnly DetailsBackBrush As New SolidBrush(Color.FromArgb(-570425430))
+    Private Shared ReadOnly DetailsBackBrush As New SolidBrush(Color.FromArgb(&HDDFFFFAA))
     Private Shared ReadOnly DetailsFormat As New StringFormat() With {.Alignment = StringAlignment.Far, .LineAlignment = StringAlignment.Near}
     Private Shared ReadOnly DetailsTextBrush As New SolidBrush(DetailsTextColor)
     Private Shared ReadOnly DetailsSelectionBrush As New SolidBrush(DetailsSelectionColor)
@@ -192,7 +192,7 @@ Friend Partial NotInheritable Class ChartControl
 
     Private Shared ReadOnly InfoFont As New Font(SystemFonts.DialogFont, FontStyle.Bold)
     Private Shared ReadOnly InfoTextColor As Color = Color.Black
-    Private Shared ReadOnly InfoBackColor As Color = Color.FromArgb(-570425430)
+    Private Shared ReadOnly InfoBackColor As Color = Color.FromArgb(&HDDFFFFAA)
     Private Shared ReadOnly InfoTextBrush As New SolidBrush(InfoTextColor)
     Private Shared ReadOnly InfoBackBrush As New SolidBrush(InfoBackColor)
     ''' <summary>
@@ -209,7 +209,7 @@ Friend Partial NotInheritable Class ChartControl
     Private Const TextContrast As Integer = 10 'pixels
 
     Private Shared ReadOnly BackgroundColor As Color = Color.White
-    Private Shared ReadOnly BorderColor As Color = Color.FromArgb(-7829368)
+    Private Shared ReadOnly BorderColor As Color = Color.FromArgb(&HFF888888)
     Private Shared ReadOnly BorderPen As New Pen(BorderColor, BorderWidth)
 
     Private Quality As QualityMode

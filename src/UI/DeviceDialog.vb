@@ -102,13 +102,13 @@ Namespace UI
 
             If lvSelector.SelectedIndices.Count = 1 Then
                 Dim name As String = lvSelector.SelectedItems(0).Text
-                Dim access As String = App.NS & "." & name.Replace(" "c, "_"c)
+                Dim resource As String = App.NS & "." & name.Replace(" "c, "_"c)
                 Dim img As Drawing.Bitmap = Nothing
 
                 Try
                     ' The picture is read from the embedded resource App.NS + "." + type name +
                     ' ".jpg". If it is missing or cannot be decoded, the fallback below is used.
-                    Using s As IO.Stream = System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream(access & ".jpg")
+                    Using s As IO.Stream = System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream(resource & ".jpg")
                         If s Is Nothing Then Throw New App.DeveloperOutOfCoffeeException("Dafuq?! Can't locate my own contents 0.o")
                         ' A copy, as the bitmap would need its stream for as long as it lives.
                         Using tmp As New Drawing.Bitmap(s) : img = New Drawing.Bitmap(tmp) : End Using

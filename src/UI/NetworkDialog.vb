@@ -90,8 +90,8 @@ Namespace UI
                 ' throws.
                 Protocol = value.Substring(0, value.IndexOf("://"))
                 txtIP.Text = value.Substring(Protocol.Length + 3, value.LastIndexOf(":"c) - Protocol.Length - 3)
-                ' The port starts after protocol + "://" + IP + ":" (3 + 8 + 4 = 15 for the
-                ' example). A port outside 0..65535 throws in NumericUpDown.
+                ' The port starts after protocol + "://" + IP + ":". A port outside 0..65535
+                ' throws in NumericUpDown.
                 nudPort.Value = CDec(value.Substring(Protocol.Length + txtIP.Text.Length + 4))
             End Set
         End Property
