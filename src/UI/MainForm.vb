@@ -1202,11 +1202,11 @@ Partial Friend NotInheritable Class MainForm
 	''' the new one needs its location set again.
 	''' </summary>
 	Private Sub CheckLCD(ByVal FrameType As String)
-		Dim Dummy As String = App.NS & ".UI.LCD.TelviZa_4960"
+		Dim FallbackLCD As String = App.NS & ".UI.LCD.TelviZa_4960"
 		Dim ReqLCD As String = FrameType.Replace(App.NS & ".Devices.", App.NS & ".UI.LCD.")
 		If ReqLCD.Equals(Lcd.GetType.FullName) Then Return
 		Dim T As Type = Assembly.GetExecutingAssembly.GetType(ReqLCD)
-		If T Is Nothing Then T = Assembly.GetExecutingAssembly.GetType(Dummy)
+		If T Is Nothing Then T = Assembly.GetExecutingAssembly.GetType(FallbackLCD)
 		If T.Equals(Lcd.GetType) Then Return
 		Controls.Remove(Lcd) : Lcd.Dispose()
 		Lcd = DirectCast(Activator.CreateInstance(T), LCD.LcdBase)
