@@ -114,8 +114,8 @@ Namespace UI
 
         ''' <summary>
         ''' The reply is read as an Int32 port followed by two length-prefixed ASCII strings (the
-        ''' server's machine name, then its device). A shorter reply makes the reads throw. A port outside 1 to 65535 can't
-        ''' be connected to, so that reply is not listed.
+        ''' server's machine name, then its device). A shorter reply makes the reads throw. A port
+        ''' outside 1 to 65535 can't be connected to, so that reply is not listed.
         ''' </summary>
         Private Sub AD_ResponseReceived(ByVal sender As Object, _
                                         ByVal e As Network.ResponseEventArgs) Handles AD.ResponseReceived
